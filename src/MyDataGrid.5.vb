@@ -377,10 +377,11 @@ Partial Public Class MyDataGrid
 		For iNumber = 0 To 2
 
 			lstLeftPanelFilters(iNumber) = New ListBox
+			lstLeftPanelFilters(iNumber).ID = "lstLeftPanelFilters" & iNumber
 			lstLeftPanelFilters(iNumber).AutoPostBack = True
 			Controls.Add(lstLeftPanelFilters(iNumber))
 
-			AddHandler lstLeftPanelFilters(iNumber).SelectedIndexChanged, AddressOf lstLeftPanelFilters_SelectedIndexChanged
+			AddHandler lstLeftPanelFilters(iNumber).SelectedIndexChanged, AddressOf _LeftPanelFilterClick
 
 		Next
 	End Sub
@@ -521,6 +522,7 @@ Partial Public Class MyDataGrid
 		writer.Write(sResponse)
 
 		bMustChooseView = sLeftPanelFilters Like "1|*" And Not bNoRecords
+		If bMustChooseView Then RenderLeftPanelAndTree(writer, sLeftPanelFilters, m_bLeftPanelCalendar)
 		' ------------------- Основная таблица
 		sResponse = "<td" _
 					 & IIf(ShowBorder, " class=""CBorder""", "") _

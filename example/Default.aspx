@@ -1,0 +1,17 @@
+<%@ Page Inherits="DalnoTixExample.DefaultPage" AutoEventWireup="false" %>
+<%@ Register Assembly="DalnoTix" Namespace="DalnoTix" TagPrefix="dx" %>
+<!DOCTYPE html>
+<html>
+<head runat="server"><meta charset="utf-8" /><title>DalnoTix</title></head>
+<body>
+<form id="form1" runat="server" enctype="multipart/form-data">
+<input type="hidden" id="hidCommon" runat="server" />
+<input type="hidden" id="hidTag" name="hidTag" />
+<input type="hidden" id="hidSubTableTab" name="hidSubTableTab" />
+<dx:MyDataGrid ID="Grid1" runat="server" RecordSelectors="true" RecordCountVisible="true" SumColumns="Amount" />
+<asp:PlaceHolder ID="phBoxes" runat="server" />
+<asp:Label ID="lblMessage" runat="server" />
+<dx:SSProgressBar ID="Progress1" runat="server" Width="300px" />
+</form>
+</body>
+</html>
