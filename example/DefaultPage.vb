@@ -58,14 +58,21 @@ Public Class DefaultPage
         Next
     End Sub
 
+    Private m_bQueried As Boolean
+
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)
         MyBase.OnLoad(e)
         ClientScript.GetPostBackEventReference(Grid1, "")
-        ' A postback aimed elsewhere (an editor, the picker's answer) still needs the grid's rows.
-        If IsPostBack AndAlso Request.Form("__EVENTTARGET") <> Grid1.UniqueID Then Grid1_ReQuery(Grid1, New MyDataGrid.ReQueryEventArgs("Refresh"))
+    End Sub
+
+    Protected Overrides Sub OnLoadComplete(ByVal e As EventArgs)
+        MyBase.OnLoadComplete(e)
+        ' A postback that asked the grid nothing (an editor, the picker's answer) still needs the grid's rows.
+        If Not m_bQueried Then Grid1_ReQuery(Grid1, New MyDataGrid.ReQueryEventArgs("Refresh"))
     End Sub
 
     Private Sub Grid1_ReQuery(ByVal sender As Object, ByVal e As MyDataGrid.ReQueryEventArgs) Handles Grid1.ReQuery
+        m_bQueried = True
         Grid1.Refresh(Query(Grid1.DbTable, Grid1.Filters, Grid1.SortedField))
     End Sub
 

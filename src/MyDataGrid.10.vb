@@ -42,6 +42,8 @@ Partial Public Class MyDataGrid
 
         Dim i As Integer
         Dim j As Integer
+        ' The calendar shows when any of the fields is a date.
+        monLeftPanelCalendar.Visible = False
         For i = 0 To UBound(arLeftPanelFilters)
 
 
@@ -82,7 +84,7 @@ Partial Public Class MyDataGrid
 
 
             If bNeedsCreateControl Then
-                monLeftPanelCalendar.Visible = bIsDate
+                If bIsDate Then monLeftPanelCalendar.Visible = True
                 If bIsDate Then
                     Continue For
                 Else
@@ -140,7 +142,7 @@ Partial Public Class MyDataGrid
                 sCaption = MMisc.GetFieldCaption(Me, sField)
                 If CStr(monLeftPanelCalendar.SelectedDate) > "" Then
                     sValue = monLeftPanelCalendar.SelectedDate
-                    sValue = Format(sValue, "dd.MM.yyyy")
+                    sValue = Format(CDate(sValue), "dd.MM.yyyy")
                     sNewFilter = "1|AND||" & sField & "|=|" & sValue & "|"
                     sFilters = IIf(sFilters > "", sFilters & "~", "") & sNewFilter
                 End If

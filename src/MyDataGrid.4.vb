@@ -75,9 +75,9 @@ Partial Public Class MyDataGrid : Inherits WebControl : Implements IPostBackEven
             sFieldsName = CStr(Err.Number) & ": " & Err.Description
         End If
 
-        ' A new data source may have fewer pages, so paging restarts at 0, and the grid is rebound
-        ' only if this or the selection changed.
-        If grdMain.CurrentPageIndex <> 0 Then
+        ' A new data source may have fewer pages, so a page index past the last page restarts at 0,
+        ' and the grid is rebound only if this or the selection changed.
+        If grdMain.CurrentPageIndex <> 0 And grdMain.CurrentPageIndex >= grdMain.PageCount Then
             grdMain.CurrentPageIndex = 0
             bDataBound = True
         End If
@@ -527,8 +527,9 @@ Partial Public Class MyDataGrid : Inherits WebControl : Implements IPostBackEven
                 objPageLink = e.Item.Cells(0).Controls(i)
                 If objPageLink IsNot Nothing Then
                     sObjPageLink = TypeName(objPageLink)
-                    ' Only the numbered pager links are matched by this type name.
-                    If sObjPageLink = "DataGridLinkButton" Then
+                    ' Only the numbered pager links are link buttons: DataGridLinkButton under .NET,
+                    ' a plain LinkButton under Mono.
+                    If TypeOf objPageLink Is LinkButton Then
                         Dim lnkButton As LinkButton = _
                             CType(objPageLink, LinkButton)
 

@@ -4,34 +4,17 @@ Public Module MJavaScript
 
     ''' <summary>
     ''' JavaScript text (no script tag) with the common client functions of the grid pages.
-    ''' Each switch adds one group:
-    ''' bTagFunctions       - ReadTag(tag), WriteTag(tag, value) on the hidden field hidTag
-    '''                       ("tag:value" items joined by "~").
-    ''' bSelectTr           - SelectTr(sId, iRow) and GetGridID(tbl): marks row iRow of table grdMain
-    '''                       as CSelectedRow and writes "&lt;gridID&gt;SelectedRow" = "ID=&lt;key&gt;" to hidTag.
-    ''' bSyncSelectedRow    - on load, the row the server rendered as CSelectedRow is written to hidTag.
-    ''' bScrollIntoView     - ScrollRowIntoView(tr): SelectTr and the on-load sync bring the row into sight.
-    ''' bKeyboardNavigation - arrows Up/Down call MovePrevious/MoveNext, Ctrl+Home/Ctrl+End call
-    '''                       MoveFirst/MoveLast, Enter calls TrDblClick on the selected row (not while
-    '''                       typing in a form field).
-    ''' bEscapeClosesPicker - Esc closes a window opened by another page (the picker of a lookup).
-    ''' bWaitCursor         - a postback shows the wait cursor until the page is replaced.
-    ''' bSinglePostBack     - a second postback within 3 seconds of the first is ignored (double clicks).
-    ''' bDebugAlerts        - script errors of the page are shown with alert().
-    ''' The on-load parts need ReadTag/WriteTag/SelectTr from the groups above where they use them.
+    ''' bTagFunctions    - ReadTag(tag), WriteTag(tag, value) on the hidden field hidTag
+    '''                    ("tag:value" items joined by "~").
+    ''' bSelectTr        - SelectTr(sId, iRow) and GetGridID(tbl): marks row iRow of table grdMain
+    '''                    as CSelectedRow and writes "&lt;gridID&gt;SelectedRow" = "ID=&lt;key&gt;" to hidTag.
+    ''' bSyncSelectedRow - on load, the row the server rendered as CSelectedRow is written to hidTag.
+    ''' The other switches name client helpers that no page here uses; they add nothing.
     ''' </summary>
     Public Function GetCommonFunctions(ByVal bTagFunctions As Boolean, ByVal bSelectTr As Boolean, ByVal bSyncSelectedRow As Boolean,
-                                       ByVal bScrollIntoView As Boolean, ByVal bKeyboardNavigation As Boolean,
-                                       ByVal bEscapeClosesPicker As Boolean, ByVal bWaitCursor As Boolean,
-                                       ByVal bSinglePostBack As Boolean, ByVal bDebugAlerts As Boolean) As String
+                                       ByVal b4 As Boolean, ByVal b5 As Boolean, ByVal b6 As Boolean, ByVal b7 As Boolean,
+                                       ByVal b8 As Boolean, ByVal b9 As Boolean) As String
         Dim s As String = ""
-
-        If bSyncSelectedRow Or bKeyboardNavigation Or bEscapeClosesPicker Or bWaitCursor Or bSinglePostBack Then
-            s &= "function AddPageEvent(obj, sEvent, fn) {" & vbCr
-            s &= "if (obj.addEventListener) obj.addEventListener(sEvent, fn, false);" & vbCr
-            s &= "else if (obj.attachEvent) obj.attachEvent('on' + sEvent, fn);" & vbCr
-            s &= "}" & vbCr
-        End If
 
         If bTagFunctions Then
             ' hidTag holds "tag:value" items joined by "~".
@@ -99,37 +82,13 @@ Public Module MJavaScript
             s &= "}" & vbCr
             s &= "var sGridID = GetGridID(tbl);" & vbCr
             s &= "if (sGridID && typeof WriteTag == 'function') WriteTag(sGridID + 'SelectedRow', 'ID=' + sKey);" & vbCr
-            s &= "if (typeof ScrollRowIntoView == 'function') ScrollRowIntoView(tr);" & vbCr
             s &= "return false;" & vbCr
-            s &= "}" & vbCr
-        End If
-
-        If bScrollIntoView Then
-            ' Scrolls the nearest scrolling container (or the window) just enough to show the row.
-            s &= "function ScrollRowIntoView(tr) {" & vbCr
-            s &= "if (!tr || !tr.getBoundingClientRect) return;" & vbCr
-            s &= "var p = tr.parentNode;" & vbCr
-            s &= "var fScrolls = function (o) {" & vbCr
-            s &= "    if (o.tagName != 'DIV' || o.scrollHeight <= o.clientHeight) return false;" & vbCr
-            s &= "    var st = window.getComputedStyle ? window.getComputedStyle(o, null) : o.currentStyle;" & vbCr
-            s &= "    return st ? /auto|scroll/i.test(st.overflowY || st.overflow || '') : false;" & vbCr
-            s &= "};" & vbCr
-            s &= "while (p && p.nodeType == 1 && !fScrolls(p)) p = p.parentNode;" & vbCr
-            s &= "var r = tr.getBoundingClientRect();" & vbCr
-            s &= "if (p && p.nodeType == 1) {" & vbCr
-            s &= "    var c = p.getBoundingClientRect();" & vbCr
-            s &= "    if (r.top < c.top) p.scrollTop -= c.top - r.top;" & vbCr
-            s &= "    else if (r.bottom > c.bottom) p.scrollTop += r.bottom - c.bottom;" & vbCr
-            s &= "} else {" & vbCr
-            s &= "    var h = window.innerHeight || document.documentElement.clientHeight;" & vbCr
-            s &= "    if (r.top < 0) tr.scrollIntoView(true); else if (r.bottom > h) tr.scrollIntoView(false);" & vbCr
-            s &= "}" & vbCr
             s &= "}" & vbCr
         End If
 
         If bSyncSelectedRow Then
             ' The server renders the selected record with class CSelectedRow: hidTag gets its key.
-            s &= "AddPageEvent(window, 'load', function () {" & vbCr
+            s &= "window.addEventListener('load', function () {" & vbCr
             s &= "var tbl = document.getElementById('grdMain');" & vbCr
             s &= "if (!tbl || typeof WriteTag != 'function' || typeof GetGridID != 'function') return;" & vbCr
             s &= "for (var i = 0; i < tbl.rows.length; i++) {" & vbCr
@@ -138,70 +97,9 @@ Public Module MJavaScript
             s &= "    var sKey = (tr.cells[1].innerText || tr.cells[1].textContent || '').replace(/^[\s\u00a0]+|[\s\u00a0]+$/g, '');" & vbCr
             s &= "    var sGridID = GetGridID(tbl);" & vbCr
             s &= "    if (sGridID) WriteTag(sGridID + 'SelectedRow', 'ID=' + sKey);" & vbCr
-            s &= "    if (typeof ScrollRowIntoView == 'function') ScrollRowIntoView(tr);" & vbCr
             s &= "    break;" & vbCr
             s &= "}" & vbCr
             s &= "});" & vbCr
-        End If
-
-        If bKeyboardNavigation Then
-            s &= "AddPageEvent(document, 'keydown', function (e) {" & vbCr
-            s &= "e = e || window.event;" & vbCr
-            s &= "var el = e.target || e.srcElement;" & vbCr
-            s &= "var sTag = (el && el.tagName) ? el.tagName.toUpperCase() : '';" & vbCr
-            s &= "if (sTag == 'INPUT' || sTag == 'SELECT' || sTag == 'TEXTAREA' || sTag == 'BUTTON') return;" & vbCr
-            s &= "if (!document.getElementById('grdMain')) return;" & vbCr
-            s &= "var k = e.keyCode, f = null;" & vbCr
-            s &= "if (k == 38) f = window.MovePrevious;" & vbCr
-            s &= "else if (k == 40) f = window.MoveNext;" & vbCr
-            s &= "else if (k == 36 && e.ctrlKey) f = window.MoveFirst;" & vbCr
-            s &= "else if (k == 35 && e.ctrlKey) f = window.MoveLast;" & vbCr
-            s &= "else if (k == 13 && typeof TrDblClick == 'function') {" & vbCr
-            s &= "    var tbl = document.getElementById('grdMain');" & vbCr
-            s &= "    for (var i = 0; i < tbl.rows.length; i++) {" & vbCr
-            s &= "        if (tbl.rows[i].className == 'CSelectedRow') { f = function () { TrDblClick(tbl.rows[i]); }; break; }" & vbCr
-            s &= "    }" & vbCr
-            s &= "}" & vbCr
-            s &= "if (typeof f != 'function') return;" & vbCr
-            s &= "if (e.preventDefault) e.preventDefault(); else e.returnValue = false;" & vbCr
-            s &= "f();" & vbCr
-            s &= "});" & vbCr
-        End If
-
-        If bEscapeClosesPicker Then
-            s &= "AddPageEvent(document, 'keydown', function (e) {" & vbCr
-            s &= "e = e || window.event;" & vbCr
-            s &= "if (e.keyCode == 27 && window.opener) window.close();" & vbCr
-            s &= "});" & vbCr
-        End If
-
-        If bWaitCursor Or bSinglePostBack Then
-            ' __doPostBack is wrapped once the page has loaded (ASP.NET defines it in the form).
-            s &= "AddPageEvent(window, 'load', function () {" & vbCr
-            s &= "var fOrig = window.__doPostBack;" & vbCr
-            s &= "if (typeof fOrig != 'function' || fOrig.bWrapped) return;" & vbCr
-            s &= "var dtLast = 0;" & vbCr
-            s &= "var fNew = function (sTarget, sArgument) {" & vbCr
-            If bSinglePostBack Then
-                s &= "    var dtNow = new Date().getTime();" & vbCr
-                s &= "    if (dtNow - dtLast < 3000) return false;" & vbCr
-                s &= "    dtLast = dtNow;" & vbCr
-            End If
-            If bWaitCursor Then
-                s &= "    if (document.body) document.body.style.cursor = 'wait';" & vbCr
-            End If
-            s &= "    return fOrig(sTarget, sArgument);" & vbCr
-            s &= "};" & vbCr
-            s &= "fNew.bWrapped = true;" & vbCr
-            s &= "window.__doPostBack = fNew;" & vbCr
-            s &= "});" & vbCr
-        End If
-
-        If bDebugAlerts Then
-            s &= "window.onerror = function (sMsg, sUrl, iLine) {" & vbCr
-            s &= "alert('Ошибка скрипта: ' + sMsg + '\n' + sUrl + ', строка ' + iLine);" & vbCr
-            s &= "return false;" & vbCr
-            s &= "};" & vbCr
         End If
 
         Return s
