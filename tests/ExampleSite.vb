@@ -4,21 +4,27 @@ Imports System.Net.Http
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' Starts the example site with example/start on a free loopback port, and speaks HTTP to it as a browser would:
-''' a GET, then postbacks that carry the page's hidden state fields and the session cookie.
+''' Starts the example site with example/start on a free loopback port, served from a copy of the example with the
+''' test's own page beside it, and speaks HTTP to it as a browser would: a GET, then postbacks that carry the page's
+''' hidden state fields and the session cookie.
 ''' </summary>
 Public Class ExampleSite
     Implements IDisposable
 
     Private ReadOnly m_oProcess As Process
     Public ReadOnly BaseUrl As String
+    Public ReadOnly SiteFolder As String
 
     Public Sub New()
         Dim sRoot As String = AppDomain.CurrentDomain.BaseDirectory
         Do Until File.Exists(Path.Combine(sRoot, "example", "start"))
             sRoot = Path.GetDirectoryName(sRoot.TrimEnd(Path.DirectorySeparatorChar))
         Loop
-        Dim oInfo As New ProcessStartInfo("bash", """" & Path.Combine(sRoot, "example", "start") & """ " & FreePort())
+        SiteFolder = Path.Combine(Path.GetTempPath(), "dalnotix-site-" & Guid.NewGuid().ToString("N"))
+        CopyFolder(Path.Combine(sRoot, "example"), SiteFolder)
+        File.Copy(Path.Combine(sRoot, "tests", "HostCalls.aspx"), Path.Combine(SiteFolder, "HostCalls.aspx"))
+        File.Copy(GetType(ExampleSite).Assembly.Location, Path.Combine(SiteFolder, "bin", "Tests.dll"))
+        Dim oInfo As New ProcessStartInfo("bash", String.Format("""{0}"" {1} ""{2}""", Path.Combine(sRoot, "example", "start"), FreePort(), SiteFolder))
         oInfo.UseShellExecute = False
         oInfo.RedirectStandardOutput = True
         m_oProcess = Process.Start(oInfo)
@@ -33,6 +39,16 @@ Public Class ExampleSite
             End Try
             Threading.Thread.Sleep(500)
         Loop
+    End Sub
+
+    Private Shared Sub CopyFolder(ByVal sFrom As String, ByVal sTo As String)
+        Directory.CreateDirectory(sTo)
+        For Each sFile As String In Directory.GetFiles(sFrom)
+            File.Copy(sFile, Path.Combine(sTo, Path.GetFileName(sFile)))
+        Next
+        For Each sFolder As String In Directory.GetDirectories(sFrom)
+            If Path.GetFileName(sFolder) <> "obj" Then CopyFolder(sFolder, Path.Combine(sTo, Path.GetFileName(sFolder)))
+        Next
     End Sub
 
     ''' <summary>A port whose next one is free too (the fastcgi server's).</summary>
@@ -55,6 +71,7 @@ Public Class ExampleSite
     Public Sub Dispose() Implements IDisposable.Dispose
         Process.Start("kill", "-TERM " & m_oProcess.Id).WaitForExit()
         m_oProcess.WaitForExit(20000)
+        Directory.Delete(SiteFolder, True)
     End Sub
 End Class
 
@@ -80,31 +97,67 @@ Public Class Browser
         Return Answer(m_oClient.GetAsync(Url).Result)
     End Function
 
-    ''' <summary>Posts the current page back as __doPostBack(sTarget, sArgument) would, with extra form fields.</summary>
-    Public Function PostBack(ByVal sTarget As String, ByVal sArgument As String, Optional ByVal oFields As Dictionary(Of String, String) = Nothing) As String
+    ''' <summary>
+    ''' Posts the current page back as __doPostBack(sTarget, sArgument) would: with every field of the form as the
+    ''' page drew it (checked boxes, chosen options), and the given fields ("name", "value", ...) as a user set them.
+    ''' </summary>
+    Public Function PostBack(ByVal sTarget As String, ByVal sArgument As String, ParamArray aFields() As String) As String
         Dim oForm As New Dictionary(Of String, String)
-        For Each sName As String In {"__VIEWSTATE", "__VIEWSTATEGENERATOR", "__EVENTVALIDATION"}
-            Dim oMatch As Match = Regex.Match(Page, "id=""" & sName & """ value=""([^""]*)""")
-            If oMatch.Success Then oForm(sName) = WebUtility.HtmlDecode(oMatch.Groups(1).Value)
+        For Each oTag As Match In Regex.Matches(Page, "<input\b(?:[^>""]|""[^""]*"")*>")
+            Dim sType As String = Attribute(oTag.Value, "type")
+            Dim sName As String = Attribute(oTag.Value, "name")
+            If sName = "" OrElse {"button", "submit", "file", "image"}.Contains(sType) Then Continue For
+            If (sType = "checkbox" OrElse sType = "radio") AndAlso Not Regex.IsMatch(oTag.Value, "\schecked\b") Then Continue For
+            oForm(sName) = If(sType = "checkbox" AndAlso Attribute(oTag.Value, "value") = "", "on", Attribute(oTag.Value, "value"))
+        Next
+        For Each oSelect As Match In Regex.Matches(Page, "<select\b([^>]*)>(.*?)</select>", RegexOptions.Singleline)
+            Dim aOptions = Regex.Matches(oSelect.Groups(2).Value, "<option\b(?:[^>""]|""[^""]*"")*>").Cast(Of Match)().Select(Function(o) o.Value).ToList()
+            Dim sChosen As String = aOptions.FirstOrDefault(Function(o) Regex.IsMatch(o, "\sselected\b"))
+            If sChosen Is Nothing AndAlso Not oSelect.Groups(1).Value.Contains("size=") Then sChosen = aOptions.FirstOrDefault()
+            If sChosen IsNot Nothing Then oForm(Attribute("<x " & oSelect.Groups(1).Value & ">", "name")) = Attribute(sChosen, "value")
         Next
         oForm("__EVENTTARGET") = sTarget
         oForm("__EVENTARGUMENT") = sArgument
-        If oFields IsNot Nothing Then
-            For Each oPair In oFields
-                oForm(oPair.Key) = oPair.Value
-            Next
-        End If
+        For i As Integer = 0 To UBound(aFields) Step 2
+            oForm(aFields(i)) = aFields(i + 1)
+        Next
+        oForm.Remove("")
         Return Answer(m_oClient.PostAsync(Url, New FormUrlEncodedContent(oForm)).Result)
+    End Function
+
+    Private Shared Function Attribute(ByVal sTag As String, ByVal sName As String) As String
+        Return WebUtility.HtmlDecode(Regex.Match(sTag, "\s" & sName & "=""([^""]*)""").Groups(1).Value)
     End Function
 
     Private Function Answer(ByVal oResponse As HttpResponseMessage) As String
         Dim sBody As String = oResponse.Content.ReadAsStringAsync().Result
-        Location = If(oResponse.Headers.Location Is Nothing, "", oResponse.Headers.Location.ToString())
+        Location = If(oResponse.Headers.Location Is Nothing, "", Uri.UnescapeDataString(oResponse.Headers.Location.ToString()))
         If CInt(oResponse.StatusCode) >= 500 OrElse sBody.Contains("Server Error") Then
             Throw New InvalidOperationException("server error: " & sBody)
         End If
         If Location = "" Then Page = sBody
         Return sBody
+    End Function
+
+    ''' <summary>The grid's rows as the page shows them: the cells' texts joined by "|", a selected row marked "*".</summary>
+    Public Function Rows() As List(Of String)
+        Dim oRows As New List(Of String)
+        Dim sGrid As String = Regex.Match(Page, "id=""grdMain"".*?</table>", RegexOptions.Singleline).Value
+        For Each oRow As Match In Regex.Matches(sGrid, "<tr([^>]*)>(.*?)</tr>", RegexOptions.Singleline)
+            Dim aCells = From oCell As Match In Regex.Matches(oRow.Groups(2).Value, "<td[^>]*>(.*?)</td>", RegexOptions.Singleline)
+                         Select WebUtility.HtmlDecode(Regex.Replace(oCell.Groups(1).Value, "<[^>]+>", "")).Trim()
+            oRows.Add(If(oRow.Groups(1).Value.Contains("CSelectedRow"), "*", "") & String.Join("|", aCells.Skip(1)))
+        Next
+        Return oRows
+    End Function
+
+    ''' <summary>The keys (second cells) of the grid's data rows.</summary>
+    Public Function Keys() As String
+        Return String.Join(",", From sRow In Rows() Let sKey = sRow.TrimStart("*"c).Split("|"c)(0) Where IsNumeric(sKey) Select sKey)
+    End Function
+
+    Public Function SelectedKey() As String
+        Return Rows().Where(Function(s) s.StartsWith("*")).Select(Function(s) s.Substring(1).Split("|"c)(0)).FirstOrDefault()
     End Function
 End Class
 
