@@ -156,6 +156,17 @@ Public Class Browser
         Return String.Join(",", From sRow In Rows() Let sKey = sRow.TrimStart("*"c).Split("|"c)(0) Where IsNumeric(sKey) Select sKey)
     End Function
 
+    ''' <summary>The value the session holds under a key, as the test's own page HostCalls.aspx shows it (it is opened).</summary>
+    Public Function SessionValue(ByVal sKey As String) As String
+        Dim sSession As String = WebUtility.HtmlDecode(Regex.Match(Open("HostCalls.aspx"), "<pre id=""session"">(.*?)</pre>", RegexOptions.Singleline).Groups(1).Value)
+        Return Regex.Match(sSession, "^" & Regex.Escape(sKey) & "=(.*)$", RegexOptions.Multiline).Groups(1).Value
+    End Function
+
+    ''' <summary>The record count text the page shows, as a number.</summary>
+    Public Function RecordCount() As Integer
+        Return CInt(Regex.Match(Page, "всего (\d+)").Groups(1).Value)
+    End Function
+
     Public Function SelectedKey() As String
         Return Rows().Where(Function(s) s.StartsWith("*")).Select(Function(s) s.Substring(1).Split("|"c)(0)).FirstOrDefault()
     End Function
@@ -164,4 +175,14 @@ End Class
 <CollectionDefinition("site")>
 Public Class SiteCollection
     Implements ICollectionFixture(Of ExampleSite)
+End Class
+
+''' <summary>A second site of its own data, for the tests that change the data.</summary>
+Public Class ChangingSite
+    Inherits ExampleSite
+End Class
+
+<CollectionDefinition("changing site")>
+Public Class ChangingSiteCollection
+    Implements ICollectionFixture(Of ChangingSite)
 End Class

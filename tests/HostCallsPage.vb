@@ -2,14 +2,20 @@ Imports System.Web.UI
 
 ''' <summary>
 ''' The test's own host page: the example's page, with the user taken from the address (?UserID=0 is a user who
-''' is not logged in) and the results of the grid's host calls written under the form.
+''' is not logged in), the results of the grid's host calls and the session values written under the form.
 ''' </summary>
 Public Class HostCallsPage
     Inherits DalnoTixExample.DefaultPage
 
     Private m_sResults As String = ""
+    Private m_sSession As String = ""
 
     Protected Overrides Sub OnPreInit(ByVal e As EventArgs)
+        ' The session as the previous request left it, before this page's own work.
+        For Each sKey As String In Session.Keys
+            Dim oValue As Object = Session(sKey)
+            m_sSession &= sKey & "=" & If(oValue Is Nothing OrElse TypeOf oValue Is String OrElse oValue.GetType().IsValueType, CStr(oValue), TypeName(oValue)) & vbLf
+        Next
         MyBase.OnPreInit(e)
         If Request.QueryString("UserID") IsNot Nothing Then Session("UserID") = CInt(Request.QueryString("UserID"))
     End Sub
@@ -44,5 +50,6 @@ Public Class HostCallsPage
     Protected Overrides Sub Render(ByVal writer As HtmlTextWriter)
         MyBase.Render(writer)
         writer.Write("<pre id=""hostcalls"">" & Server.HtmlEncode(m_sResults) & "</pre>")
+        writer.Write("<pre id=""session"">" & Server.HtmlEncode(m_sSession) & "</pre>")
     End Sub
 End Class
