@@ -73,11 +73,14 @@ Public Class DefaultPage
 
     Private Sub Grid1_ReQuery(ByVal sender As Object, ByVal e As MyDataGrid.ReQueryEventArgs) Handles Grid1.ReQuery
         m_bQueried = True
-        Grid1.Refresh(Query(Grid1.DbTable, Grid1.Filters, Grid1.SortedField))
+        Grid1.Refresh(Query(Grid1.DbTable, Grid1.Filters, Grid1.SortedField, If(e.Procedure Like "SubTableSort_*", Mid(e.Procedure, 14), "")))
     End Sub
 
-    ''' <summary>The rows of a table after the grid's filters and sort, with what the grid reads beside them.</summary>
-    Private Function Query(ByVal sTable As String, ByVal sFilters As String, ByVal sSortedField As String) As DataSet
+    ''' <summary>
+    ''' The rows of a table after the grid's filters and sort, with what the grid reads beside them: its settings and
+    ''' its sub-tables, one of them ordered when the grid asks for it ("tblOrderItems|Price").
+    ''' </summary>
+    Private Function Query(ByVal sTable As String, ByVal sFilters As String, ByVal sSortedField As String, ByVal sSubTableSort As String) As DataSet
         Dim ds As New DataSet()
         SyncLock Service.Store
             Dim dtStore As DataTable = Service.Store.Tables(sTable)
@@ -105,7 +108,9 @@ Public Class DefaultPage
             If dtStore.ExtendedProperties.Contains("SubTables") Then
                 ds.ExtendedProperties("SubTables") = dtStore.ExtendedProperties("SubTables")
                 For Each sEntry As String In Split(CStr(dtStore.ExtendedProperties("SubTables")), "~")
-                    ds.Tables.Add(Service.Store.Tables(Split(sEntry, "|")(0)).Copy())
+                    Dim dtSub As DataTable = Service.Store.Tables(Split(sEntry, "|")(0)).Copy()
+                    ds.Tables.Add(dtSub)
+                    If sSubTableSort Like dtSub.TableName & "|*" Then dtSub.DefaultView.Sort = Split(sSubTableSort, "|")(1)
                 Next
             End If
             ds.Tables.Add(Service.Store.Tables("tblSettings").Copy())

@@ -79,7 +79,7 @@ Public Module SampleData
             "UDB9|Сайт|Открыть сайт|Site|1|1|OpenSite|Url:=http://localhost/customers/<ID>|",
             "UDB10|Скрытая|Скрытая кнопка|Hidden|0|1|ShowForm|Hidden|"}, "~"))
 
-        ds.Tables("tblOrders").ExtendedProperties("SubTables") = "tblOrderItems|Позиции|ID|OrderID|ID"
+        ds.Tables("tblOrders").ExtendedProperties("SubTables") = "tblOrderItems|Позиции|ID|OrderID|ID~tblCustomers|Клиент|ID|Name|Customer"
         Return ds
     End Function
 

@@ -30,12 +30,12 @@ Public Class RecordCommandTests
         Dim oBrowser As New Browser(m_oSite)
         oBrowser.Open("Default.aspx")
         Dim iCount As Integer = oBrowser.RecordCount()
-        oBrowser.PostBack("Grid1", "ApplyFiltersClick", "chkGrid1TurnOn1", "on", "ddlGrid1Field1", "Customer", "ddlGrid1Op1", "=", "txtGrid1Find1", "Омега")
+        oBrowser.PostBack("Grid1", "ApplyFiltersClick", "chkGrid1TurnOn1", "on", "ddlGrid1Field1", "Customer", "ddlGrid1Op1", "=", "txtGrid1Find1", "Гамма")
         Assert.Equal(5, oBrowser.RecordCount())
         Assert.Contains("Нет записей", oBrowser.PostBack("Grid1", "DeleteAll"))
         oBrowser.PostBack("Grid1", "DeleteFilters", "chkGrid1TurnOn1", "", "ddlGrid1Field1", "", "ddlGrid1Op1", "", "txtGrid1Find1", "")
         Assert.Equal(iCount - 5, oBrowser.RecordCount())
-        Assert.DoesNotContain("Омега", oBrowser.PostBack("Grid1", "MoveLast"))
+        Assert.DoesNotContain("Гамма", oBrowser.PostBack("Grid1", "PageIndexChanged_1"))
     End Sub
 End Class
 
