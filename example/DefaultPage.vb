@@ -185,6 +185,7 @@ Public Class DefaultPage
             Next
         End If
         lblMessage.Text = Server.HtmlEncode(CStr(Session("Message")))
+        Session.Remove("Message")
         Dim dtStore As DataTable = Service.Store.Tables(Grid1.DbTable)
         Progress1.Max = dtStore.Rows.Count
         Progress1.Value = If(dtStore.Columns.Contains("Paid"), dtStore.Select("Paid = true").Length, dtStore.Rows.Count)

@@ -70,13 +70,14 @@ Public Module SampleData
             "MoveLast||Последняя запись|MOVELAST|1|1|||",
             "UDB1|Форма|Открыть форму|Form|1|1|ShowForm|CustomerCard|",
             "UDB2|SQL|Выполнить SQL|Sql|1|1|ExecuteSQL|UPDATE tblCustomers SET City = 'Омск' WHERE ID = <ID>|",
-            "UDB3|Заказ|Перейти к заказу|Go|1|1|GoToTableAndRecord|(tblOrders, <ID>)|",
+            "UDB3|Заказ|Перейти к заказу|Go|1|1|GoToTableAndRecord|GoToTableAndRecord(tblOrders, <ID>)|",
+            "UDB11|Гамма|Перейти к клиенту Гамма|Go|1|1|GoToTableAndRecord|GoToTableAndRecord(tblCustomers, 3)|",
             "UDB4|Письмо|Договор по шаблону|Doc|1|1|DocumentByTemplate|Template:=Letter.rtf, FileFormula:='Letter_' + [ID] + '.rtf'|",
             "UDB5|Почта|Отправить письмо|Mail|1|1|SendEmail|To:=client1@example.com; client2@example.com, Subject:=Привет, Body:=Здравствуйте!|",
             "UDB6|Отчет|Открыть отчет|Report|1|1|OpenReport|Report:=Customers, ShowForm:=1|",
-            "UDB7|Карточка|Открыть карточку|Card|1|1|OpenDetailsForm|tblOrders, ID=<ID>|",
-            "UDB8|Таблица|Открыть таблицу|Table|1|1|OpenTable|tblOrders, Customer = <Name>|",
-            "UDB9|Сайт|Открыть сайт|Site|1|1|OpenSite|Url:=http://localhost/customers/<ID>|",
+            "UDB7|Карточка|Открыть карточку|Card|1|1|OpenDetailsForm|tblOrders, <ID>, False|",
+            "UDB8|Таблица|Открыть таблицу|Table|1|1|OpenTable|tblOrders, Customer = Бета|",
+            "UDB9|Сайт|Открыть сайт|Site|1|1|OpenSite|Url:=""http://localhost/customers/<ID>""|",
             "UDB10|Скрытая|Скрытая кнопка|Hidden|0|1|ShowForm|Hidden|"}, "~"))
 
         ds.Tables("tblOrders").ExtendedProperties("SubTables") = "tblOrderItems|Позиции|ID|OrderID|ID~tblCustomers|Клиент|ID|Name|Customer"

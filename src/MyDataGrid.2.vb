@@ -383,6 +383,7 @@ Partial Public Class MyDataGrid
 				If sDbTable <> DbTable Then
 					Page.Response.Redirect("Table.aspx", True)
 				Else
+					Filters = sFilter
 					OnReQuery(New ReQueryEventArgs("Refresh"))
 				End If
 			ElseIf sUdbButtonOption = "DocumentByTemplate" Then

@@ -2,7 +2,7 @@ Imports System.Web.UI
 
 ''' <summary>
 ''' The test's own host page: the example's page, with the user taken from the address (?UserID=0 is a user who
-''' is not logged in), the results of the grid's host calls and the session values written under the form.
+''' is not logged in, ?PermissionsByRoles=true a user whose permissions come from the role), the results of the grid's host calls and the session values written under the form.
 ''' </summary>
 Public Class HostCallsPage
     Inherits DalnoTixExample.DefaultPage
@@ -18,6 +18,7 @@ Public Class HostCallsPage
         Next
         MyBase.OnPreInit(e)
         If Request.QueryString("UserID") IsNot Nothing Then Session("UserID") = CInt(Request.QueryString("UserID"))
+        If Request.QueryString("PermissionsByRoles") IsNot Nothing Then Session("PermissionsByRoles") = CBool(Request.QueryString("PermissionsByRoles"))
     End Sub
 
     Protected Overrides Sub OnPreRender(ByVal e As EventArgs)

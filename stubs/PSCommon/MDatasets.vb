@@ -5,7 +5,8 @@
 ' "BigInt", "Currency", "Numeric", "DBTimeStamp", ...); the compare ignores case and a "System."
 ' prefix.
 '
-' The "current row" of a DataTable is the row whose "ID" column (or first column) text equals
+' The "current row" of a DataTable is the row whose "ID" column (or first column) text equals the
+' key of the row chosen on the client (the posted hidTag, "<grid>SelectedRow:ID=<key>"), else
 ' Session(<table name> & "|KeyFieldValue"); without such a row it is the first row, and Nothing
 ' for an empty table.
 Public Module MDatasets
@@ -107,6 +108,8 @@ Public Module MDatasets
 
         If HttpContext.Current IsNot Nothing AndAlso HttpContext.Current.Session IsNot Nothing Then
             sSessionKey = CStr(HttpContext.Current.Session(dt.TableName & "|KeyFieldValue"))
+            Dim sSelectedRow As String = HttpContext.Current.Request.Form("hidTag")
+            If sSelectedRow Like "*SelectedRow:*=?*" Then sSessionKey = Mid(sSelectedRow, InStr(sSelectedRow, "=") + 1)
         End If
         If sSessionKey > "" And dt.Columns.Count > 0 Then
             iKeyCol = IIf(dt.Columns.Contains("ID"), dt.Columns.IndexOf("ID"), 0)
@@ -323,6 +326,11 @@ Public Module MDatasets
         Dim sValue As String
         Dim sName As String
 
+        ' Before the grid is bound in a request, the rows it showed last are those of the row it keeps
+        ' in the session.
+        If dt Is Nothing AndAlso HttpContext.Current IsNot Nothing AndAlso TypeOf HttpContext.Current.Session("MainTableRow") Is DataRow Then
+            dt = CType(HttpContext.Current.Session("MainTableRow"), DataRow).Table
+        End If
         If sText = "" OrElse dt Is Nothing Then Return sText
         oRow = DsPickRow(dt, -1, "", "")
         If oRow Is Nothing Then Return sText

@@ -65,9 +65,16 @@ Public Module MFiles
     Public Function GetStartingFilePath(ByVal sText As String, Optional ByRef sExt_out As String = "") As String
         sExt_out = ""
         If sText Is Nothing Then Return ""
+        ' A name formula such as 'Doc_' + [ID] + '.rtf' (its apostrophes may come as Chr(145)) is kept
+        ' whole, up to the quote that closes its extension.
+        Dim m As Match = Regex.Match(sText, "^\s*(?<path>[""'‘’][^""'‘’]*[""'‘’]\s*[+&].*?(?<ext>\.[\p{L}\p{N}]+)[""'‘’])")
+        If m.Success Then
+            sExt_out = m.Groups("ext").Value
+            Return m.Groups("path").Value
+        End If
         ' An optional opening quote, then the shortest text without quotes that ends in
         ' ".letters" followed by no letter, digit or path separator.
-        Dim m As Match = Regex.Match(sText, "^\s*[""']?(?<path>[^""']*?(?<ext>\.[\p{L}\p{N}]+))(?=[^\p{L}\p{N}/\\]|$)")
+        m = Regex.Match(sText, "^\s*[""'‘’]?(?<path>[^""'‘’]*?(?<ext>\.[\p{L}\p{N}]+))(?=[^\p{L}\p{N}/\\]|$)")
         If m.Success Then
             sExt_out = m.Groups("ext").Value
             Return Trim(m.Groups("path").Value)

@@ -17,6 +17,8 @@ Public Module MList
                                           Optional ByVal bSort As Boolean = False,
                                           Optional ByVal bAddEmptyItem As Boolean = True) As Integer
         If oList Is Nothing Then Return 0
+        ' A refill keeps the chosen item where it is still offered.
+        Dim sSelected As String = If(oList.SelectedItem Is Nothing, "", oList.SelectedValue)
         If bClear Then oList.Items.Clear()
 
         Dim lstItems As New List(Of ListItem)
@@ -42,6 +44,7 @@ Public Module MList
         For Each oItem As ListItem In lstItems
             oList.Items.Add(oItem)
         Next
+        If bClear AndAlso sSelected > "" AndAlso oList.Items.FindByValue(sSelected) IsNot Nothing Then oList.Items.FindByValue(sSelected).Selected = True
         Return lstItems.Count
     End Function
 
