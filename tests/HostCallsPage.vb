@@ -23,6 +23,7 @@ Public Class HostCallsPage
 
     Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
         MyBase.OnPreRender(e)
+        If Grid1.MainGrid.Items.Count < 2 Then Return
         Dim sKey, sCaption, sTip, sImage, sCommand, sParameter, sHotKey As String
         Dim bVisible, bEnabled As Boolean
         Grid1.ParseToolbarButtonLine("Add|ДОБАВИТЬ|Добавить|ADD|1|0|Cmd|Par|Ctrl+A", sKey, sCaption, sTip, sImage, bVisible, bEnabled, sCommand, sParameter, sHotKey)
