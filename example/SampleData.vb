@@ -10,20 +10,42 @@ Public Module SampleData
         Dim aStatuses() As String = {"Новый", "В работе", "Закрыт"}
 
         Dim dt As DataTable = ds.Tables.Add("tblOrders")
+        ' The columns' extended properties also describe the example's editors for the selected record.
         AddColumn(dt, "ID", GetType(Integer), "№")
-        AddColumn(dt, "OrderDate", GetType(DateTime), "Дата")
-        AddColumn(dt, "Customer", GetType(String), "Клиент")
+        AddColumn(dt, "OrderDate", GetType(DateTime), "Дата").ExtendedProperties("Format") = "dd.mm.yyyy"
+        With AddColumn(dt, "Customer", GetType(String), "Клиент").ExtendedProperties
+            .Item("LookupsTable") = "SELECT * FROM tblCustomers"
+            .Item("LookupsTableField") = "Name"
+        End With
         AddColumn(dt, "Status", GetType(String), "Статус").ExtendedProperties("Lookups") = Join(aStatuses, "~")
         AddColumn(dt, "Amount", GetType(Decimal), "Сумма")
-        AddColumn(dt, "Qty", GetType(Integer), "Кол-во")
-        AddColumn(dt, "Paid", GetType(Boolean), "Оплачен")
-        AddColumn(dt, "CardNo", GetType(String), "Карта").ExtendedProperties("Confidential") = "1"
-        AddColumn(dt, "Note", GetType(String), "Примечание")
+        AddColumn(dt, "Qty", GetType(Integer), "Кол-во").ExtendedProperties("DefaultValueDef") = "1"
+        With AddColumn(dt, "Paid", GetType(Boolean), "Оплачен").ExtendedProperties
+            .Item("ControlLeft") = "620"
+            .Item("ControlTop") = "12"
+        End With
+        With AddColumn(dt, "CardNo", GetType(String), "Карта").ExtendedProperties
+            .Item("Confidential") = "1"
+            .Item("EditMask") = "0000 0000 0000 0000"
+            .Item("Description") = "Номер банковской карты"
+        End With
+        With AddColumn(dt, "Note", GetType(String), "Примечание").ExtendedProperties
+            .Item("WrapText") = "1"
+            .Item("ShowDescription") = "1"
+            .Item("Description") = "Любые пометки к заказу"
+        End With
         AddColumn(dt, "Photo", GetType(Byte()), "Фото")
+        With AddColumn(dt, "Tags", GetType(String), "Метки").ExtendedProperties
+            .Item("Lookups") = "срочно~опт~доставка"
+            .Item("MultipleCheckDelim") = ";"
+        End With
+        AddColumn(dt, "Contract", GetType(String), "Договор").ExtendedProperties("LinkButton") = "1"
+        AddColumn(dt, "TotalCalc", GetType(Decimal), "Итого")
         For i As Integer = 1 To 25
             dt.Rows.Add(i, New DateTime(2026, 1, 1).AddDays(i * 3), aCustomers((i - 1) \ 5), aStatuses(i Mod 3),
-                        CDec(i * 1000 + 0.5), i Mod 7 + 1, i Mod 2 = 0, "4276 0000 0000 " & (1000 + i), "Заказ " & i,
-                        If(i Mod 5 = 1, BlankGif(), Nothing))
+                        CDec(i * 1000 + 0.5), i Mod 7 + 1, i Mod 2 = 0, "4276 0000 0000 " & (1000 + i),
+                        If(i Mod 4 = 0, DBNull.Value, "Заказ " & i), If(i Mod 5 = 1, BlankGif(), Nothing),
+                        If(i Mod 2 = 1, "срочно;доставка", "опт"), "Contract_" & i & ".rtf", CDec((i * 1000 + 0.5) * (i Mod 7 + 1)))
         Next
 
         Dim dtItems As DataTable = ds.Tables.Add("tblOrderItems")
@@ -54,7 +76,7 @@ Public Module SampleData
         dt.Rows.Add("tblOrders.Totals", "Amount|Sum~Qty|Sum")
         dt.Rows.Add("tblOrders.Colorize", "Status|=|Закрыт|LightGray")
         dt.Rows.Add("tblOrders.OrderDate.Format", "dd.mm.yyyy")
-        dt.Rows.Add("1.tblOrders.GridColVisible", "Note=0")
+        dt.Rows.Add("1.tblOrders.GridColVisible", "Note=0;Tags=0;Contract=0;TotalCalc=0")
         dt.Rows.Add("1.tblOrders.GridColMerge", "Customer")
         dt.Rows.Add("tblCustomers.Caption", "Клиенты")
         dt.Rows.Add("1.tblCustomers.LeftPanelFilters", "1|RegDate~City")

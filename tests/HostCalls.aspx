@@ -11,6 +11,7 @@
 <dx:MyDataGrid ID="Grid1" runat="server" RecordSelectors="true" RecordCountVisible="true" />
 <asp:PlaceHolder ID="phBoxes" runat="server" />
 <asp:Label ID="lblMessage" runat="server" />
+<asp:Label ID="lblValues" runat="server" />
 <dx:SSProgressBar ID="Progress1" runat="server" />
 </form>
 </body>
