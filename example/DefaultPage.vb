@@ -1,6 +1,3 @@
-Imports System.Web.UI.HtmlControls
-Imports DalnoTix
-
 ''' <summary>
 ''' The example's grid page: the grid, editors for the selected record built from its columns' extended
 ''' properties, the editors' values read back after a postback, a message line and a progress bar.
@@ -33,12 +30,13 @@ Public Class DefaultPage
             If oColumn.ColumnName = "ID" Then Continue For
             Dim oProps As PropertyCollection = oColumn.ExtendedProperties
             Dim oBox As New MyBox()
+            ' Added first, so that what Init gives its children is kept in the view state.
+            phBoxes.Controls.Add(oBox)
             oBox.Init(Grid1.DbTable, oColumn.ColumnName, oColumn.DataType.Name, 0, oColumn.Caption, "Arial", 10, False,
                       CStr(oProps("Format")), oProps("Confidential") = "1", CStr(oProps("Lookups")), CStr(oProps("LookupsTable")),
                       CStr(oProps("LookupsTableField")), False, False, CStr(oProps("MultipleCheckDelim")),
                       If(oRow Is Nothing, Nothing, oRow(oColumn)), False, False, CInt(Val(oProps("LinkButton"))),
                       oProps("ShowDescription") = "1", CStr(oProps("Description")), False, Nothing, False, oProps("WrapText") = "1")
-            phBoxes.Controls.Add(oBox)
             oBox.MainControlWidth = 250
             oBox.LabelCssClass = "CLabel"
             If oProps.Contains("EditMask") Then oBox.EditMask = CStr(oProps("EditMask"))

@@ -1,5 +1,3 @@
-Imports DalnoTix
-
 ''' <summary>
 ''' The host's part for a page with one grid: the session values a logged-in application keeps, the data service
 ''' in Application("WS"), and the answer to the grid's ReQuery. The table comes from the page's address.

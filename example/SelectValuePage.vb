@@ -1,5 +1,3 @@
-Imports System.Web.UI.HtmlControls
-
 ''' <summary>
 ''' The picker that a lookup editor's "..." button opens: the grid in choose mode for the table in the page's
 ''' address. A double click on a row returns the value of the column of the field asked for (Field=).

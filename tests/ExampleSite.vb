@@ -1,8 +1,3 @@
-Imports System.IO
-Imports System.Net
-Imports System.Net.Http
-Imports System.Text.RegularExpressions
-
 ''' <summary>
 ''' Starts the example site with example/start on a free loopback port, served from a copy of the example with the
 ''' test's own page beside it, and speaks HTTP to it as a browser would: a GET, then postbacks that carry the page's

@@ -1,5 +1,3 @@
-Imports System.Text.RegularExpressions
-
 ''' <summary>Jobs 5 and 6: the filters panel and the left filter panel.</summary>
 <Collection("site")>
 Public Class FilterTests

@@ -1,6 +1,3 @@
-Imports System.Net
-Imports System.Text.RegularExpressions
-
 ''' <summary>Job 1 and job 17: the table as the example page shows it, and the progress bar.</summary>
 <Collection("site")>
 Public Class ShowTableTests

@@ -10,6 +10,7 @@
 <input type="hidden" id="hidSubTableTab" name="hidSubTableTab" />
 <dx:MyDataGrid ID="Grid1" runat="server" RecordSelectors="true" RecordCountVisible="true" />
 <asp:PlaceHolder ID="phBoxes" runat="server" />
+<asp:PlaceHolder ID="phRuleBoxes" runat="server" />
 <asp:Label ID="lblMessage" runat="server" />
 <asp:Label ID="lblValues" runat="server" />
 <dx:SSProgressBar ID="Progress1" runat="server" />

@@ -1,8 +1,8 @@
-Imports System.Web.UI
-
 ''' <summary>
 ''' The test's own host page: the example's page, with the user taken from the address (?UserID=0 is a user who
-''' is not logged in, ?PermissionsByRoles=true a user whose permissions come from the role), the results of the grid's host calls and the session values written under the form.
+''' is not logged in, ?PermissionsByRoles=true a user whose permissions come from the role), editors of the kinds the
+''' example lacks (?Date= and ?Flag= give their first values), the results of the grid's host calls and the session values
+''' written under the form.
 ''' </summary>
 Public Class HostCallsPage
     Inherits DalnoTixExample.DefaultPage
@@ -21,8 +21,31 @@ Public Class HostCallsPage
         If Request.QueryString("PermissionsByRoles") IsNot Nothing Then Session("PermissionsByRoles") = CBool(Request.QueryString("PermissionsByRoles"))
     End Sub
 
+    Protected phRuleBoxes As PlaceHolder
+    Private ReadOnly m_oDateBox As New DalnoTix.MyBox()
+    Private ReadOnly m_oCheckBox As New DalnoTix.MyBox()
+    Private ReadOnly m_oViewBox As New DalnoTix.MyBox()
+
+    ''' <summary>Editors of the kinds the example's table lacks: a date editor, a check box and a read-only view.</summary>
+    Protected Overrides Sub OnInit(ByVal e As EventArgs)
+        MyBase.OnInit(e)
+        phRuleBoxes.Controls.Add(m_oDateBox)
+        phRuleBoxes.Controls.Add(m_oCheckBox)
+        phRuleBoxes.Controls.Add(m_oViewBox)
+        m_oDateBox.Init("tblOrders", "ShipDate", "DateTime", 0, "Отгрузка", "", 0, False, "dd.mm.yyyy", False)
+        m_oDateBox.MainType = DalnoTix.MyBox.enMainType.DateOrTime
+        m_oCheckBox.Init("tblOrders", "Flag", "Boolean", 0, "Флаг", "", 0, False, "", False)
+        m_oViewBox.Init("tblOrders", "Viewed", "String", 0, "Просмотр", "", 0, False, "", False, oValue:="только чтение", bOnlyView:=True)
+    End Sub
+
     Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
         MyBase.OnPreRender(e)
+        If IsPostBack Then
+            Add("DateValue", m_oDateBox.Value)
+        Else
+            m_oDateBox.Value = Request.QueryString("Date")
+            m_oCheckBox.Value = Request.QueryString("Flag")
+        End If
         If Grid1.MainGrid.Items.Count < 2 Then Return
         Dim sKey, sCaption, sTip, sImage, sCommand, sParameter, sHotKey As String
         Dim bVisible, bEnabled As Boolean

@@ -1,5 +1,3 @@
-Imports System.Text.RegularExpressions
-
 ''' <summary>Job 9: sub-tables and picture fields of the selected record.</summary>
 <Collection("changing site")>
 Public Class SubTableTests

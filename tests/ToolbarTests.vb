@@ -1,7 +1,3 @@
-Imports System.IO
-Imports System.Net
-Imports System.Text.RegularExpressions
-
 ''' <summary>Job 10: the configured toolbar of the example's second table and its user-defined buttons.</summary>
 <Collection("changing site")>
 Public Class ToolbarTests

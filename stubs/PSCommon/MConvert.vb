@@ -1,7 +1,5 @@
 ' Stand-in for the maker's helper library PSCommon (module MConvert): only the members DalnoTix calls.
 
-Imports System.Drawing
-
 ' Conversions of colour settings into the colours that web control styles take.
 Public Module MConvert
 

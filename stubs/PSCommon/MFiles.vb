@@ -1,8 +1,5 @@
 ' Stand-in for the maker's helper library PSCommon (module MFiles): only the members DalnoTix calls.
 
-Imports System.IO
-Imports System.Text.RegularExpressions
-
 ' File and folder helpers. Paths written Windows-style ("C:\Site\Images\x.gif") by settings or
 ' session values are also tried with "/" separators where the system uses "/".
 Public Module MFiles

@@ -1,5 +1,4 @@
 ' Stand-in for the maker's helper library PSCommon (module MHtml): only the members DalnoTix calls.
-Imports System.IO
 
 Public Module MHtml
 

@@ -1,8 +1,5 @@
 ' Stand-in for the maker's helper library PSCommon (module MLocalization): only the members DalnoTix calls.
 
-Imports System.Text
-Imports System.Text.RegularExpressions
-
 ' Format names and patterns as kept in the settings (Russian or English names, Access-style
 ' patterns such as "dd.mm.yyyy" or "#,##0.00") turned into .NET format strings.
 Public Module MLocalization

@@ -1,7 +1,5 @@
 ' Stand-in for the maker's helper library PSCommon (module MMisc): only the members DalnoTix calls.
 
-Imports System.Text.RegularExpressions
-
 ' Small helpers of the field editors and the grid.
 Public Module MMisc
 

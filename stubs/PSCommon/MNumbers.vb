@@ -1,7 +1,5 @@
 ' Stand-in for the maker's helper library PSCommon (module MNumbers): only the members DalnoTix calls.
 
-Imports System.Globalization
-
 ' Tolerant conversions of values that come from forms, grid cells and settings: Nothing, DBNull
 ' and empty text never throw, numbers may use "," or "." as decimal separator and spaces as
 ' thousands separators, flags may be written as 1/0, True/False, Да/Нет, Yes/No or on/off.

@@ -1,7 +1,5 @@
 ' Stand-in for the maker's helper library PSCommon (module MSql): only the members DalnoTix calls.
 
-Imports System.Text.RegularExpressions
-
 ' Reading bits of SQL text and of the grid's filter lines. A filter line is
 ' "<active 1|0>|<conjunction>|<bracket>|<field>|<operator>|<value>|"; lines are joined by "~".
 Public Module MSql
