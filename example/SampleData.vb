@@ -21,8 +21,8 @@ Public Module SampleData
         AddColumn(dt, "Amount", GetType(Decimal), "Сумма")
         AddColumn(dt, "Qty", GetType(Integer), "Кол-во").ExtendedProperties("DefaultValueDef") = "1"
         With AddColumn(dt, "Paid", GetType(Boolean), "Оплачен").ExtendedProperties
-            .Item("ControlLeft") = "620"
-            .Item("ControlTop") = "12"
+            .Item("ControlLeft") = "400"
+            .Item("ControlTop") = "1500"
         End With
         With AddColumn(dt, "CardNo", GetType(String), "Карта").ExtendedProperties
             .Item("Confidential") = "1"

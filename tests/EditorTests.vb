@@ -21,7 +21,7 @@ Public Class EditorTests
         Assert.Contains("onkeypress=""return OnlyNumberInput(1);""", Editor(sPage, "Amount"))
         Assert.Contains("onkeypress=""return OnlyNumberInput(0);""", Editor(sPage, "Qty"))
         Assert.Contains("type=""checkbox"" name=""mbxPaid$ctl00""", Editor(sPage, "Paid"))
-        Assert.Contains("<DIV style=""white-space:nowrap;position:absolute;left:620px;top:12px;width:260px;"">", sPage)
+        Assert.Contains("<DIV style=""white-space:nowrap;position:absolute;left:400px;top:1500px;width:260px;"">", sPage)
         Assert.Contains("title=""Номер банковской карты""", Editor(sPage, "CardNo"))
         Assert.Matches("<textarea id=""mbxNote""[^>]*>\s*Заказ 1</textarea><div class=""CFieldDescription"">Любые пометки к заказу</div>", Editor(sPage, "Note"))
         Assert.Matches("(?s)type=""file"" name=""mbxPhoto\$ctl01""[^>]*/><table id=""tblPhotoPicture"".*<img src=""http://[^""]*/Images/temp_\w+\.jpg""", Editor(sPage, "Photo"))
