@@ -141,7 +141,7 @@ Public Class Browser
         For Each oRow As Match In Regex.Matches(sGrid, "<tr([^>]*)>(.*?)</tr>", RegexOptions.Singleline)
             Dim aCells = From oCell As Match In Regex.Matches(oRow.Groups(2).Value, "<td[^>]*>(.*?)</td>", RegexOptions.Singleline)
                          Select WebUtility.HtmlDecode(Regex.Replace(oCell.Groups(1).Value, "<[^>]+>", "")).Trim()
-            oRows.Add(If(oRow.Groups(1).Value.Contains("CSelectedRow"), "*", "") & String.Join("|", aCells.Skip(1)))
+            oRows.Add(If(oRow.Groups(1).Value.Contains("class=""CSelectedRow"""), "*", "") & String.Join("|", aCells.Skip(1)))
         Next
         Return oRows
     End Function

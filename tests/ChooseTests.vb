@@ -1,0 +1,47 @@
+''' <summary>Jobs 11 and 15: the picker page in choose mode and the lookup editor's "..." button.</summary>
+<Collection("site")>
+Public Class ChooseTests
+    Private ReadOnly m_oSite As ExampleSite
+
+    Public Sub New(ByVal oSite As ExampleSite)
+        m_oSite = oSite
+    End Sub
+
+    <Fact>
+    Public Sub ThePickerShowsTheTableInChooseMode()
+        Dim oBrowser As New Browser(m_oSite)
+        Dim sPage As String = oBrowser.Open("SelectValue.aspx?DbTable=tblCustomers&Field=Name&hidCommon=&Target=mbxCustomer")
+        Assert.Equal("1,2,3,4,5", oBrowser.Keys())
+        Assert.DoesNotContain("*", String.Join("", oBrowser.Rows()))
+        Assert.Contains("<tr onmouseover=""this.className=&#39;CSelectedRow&#39;"" onmouseout=""this.className=&#39;&#39;"" ondblclick=""TrDblClick(this)"">", sPage)
+        Assert.Contains("value=""LookupsTableFieldIndex:2""", sPage)
+        Assert.Contains("window.opener.__doPostBack(0, 'ChoosenSet_' + sTargCtl);", sPage)
+        ' Its filters are drawn in the toolbar's row, and its sort is kept apart from the table's own grid.
+        Assert.Matches("(?s)id=""tblGrid1Toolbar"".*?</table>\s*<br />\s*<input type=""hidden"" id=""hidGrid1FiltersCount""", sPage)
+        oBrowser.PostBack("Grid1", "SortCommand_Name")
+        oBrowser.PostBack("Grid1", "SortCommand_Name")
+        Assert.Equal("5,4,3,2,1", oBrowser.Keys())
+        Assert.Equal("Name DESC", oBrowser.SessionValue("ChooseMode.1.tblCustomers.SortedField"))
+        oBrowser.Open("Default.aspx?DbTable=tblCustomers")
+        Assert.Equal("1,2,3,4,5", oBrowser.Keys())
+    End Sub
+
+    <Fact>
+    Public Sub TheLookupEditorsButtonOpensThePicker()
+        Dim oBrowser As New Browser(m_oSite)
+        Dim sPage As String = oBrowser.Open("Default.aspx")
+        Assert.Contains("<input type=""button"" id=""btnChooseCustomer"" value=""..."" onClick=""ChooseButtonClick('tblCustomers', 'Name', mbxCustomer)""", sPage)
+        Assert.Contains("window.open('SelectValue.aspx?DbTable='+sLookupsTable+'&Field='+sLookupsTableField+'&hidCommon='+hidCommon.value+'&Target='+txt.id", sPage)
+        Assert.Equal("SELECT * FROM tblCustomers", oBrowser.SessionValue("tblCustomers.FORMULA"))
+    End Sub
+
+    <Fact>
+    Public Sub TheOpenerReadsTheChosenValue()
+        Dim oBrowser As New Browser(m_oSite)
+        oBrowser.Open("Default.aspx")
+        ' What the picker's TrDblClick does in the opener: the value into the box, the line into hidCommon, then a postback.
+        Dim sPage As String = oBrowser.PostBack("0", "ChoosenSet_mbxCustomer", "mbxCustomer$ctl00", "Гамма", "hidCommon", "Клиент:Гамма|Город:Омск|")
+        Assert.Contains("Customer=Гамма<br />", sPage)
+        Assert.Contains("id=""mbxCustomer"" type=""text"" value=""Гамма""", sPage)
+    End Sub
+End Class
