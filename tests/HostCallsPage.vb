@@ -32,8 +32,9 @@ Public Class HostCallsPage
         phRuleBoxes.Controls.Add(m_oDateBox)
         phRuleBoxes.Controls.Add(m_oCheckBox)
         phRuleBoxes.Controls.Add(m_oViewBox)
-        m_oDateBox.Init("tblOrders", "ShipDate", "DateTime", 0, "Отгрузка", "", 0, False, "dd.mm.yyyy", False)
+        m_oDateBox.Init("tblOrders", "ShipDate", "DateTime", 0, "Отгрузка", "", 0, False, "", False)
         m_oDateBox.MainType = DalnoTix.MyBox.enMainType.DateOrTime
+        m_oDateBox.NumberFormat = "dd.mm.yyyy"
         m_oCheckBox.Init("tblOrders", "Flag", "Boolean", 0, "Флаг", "", 0, False, "", False)
         m_oViewBox.Init("tblOrders", "Viewed", "String", 0, "Просмотр", "", 0, False, "", False, oValue:="только чтение", bOnlyView:=True)
     End Sub
