@@ -63,9 +63,10 @@ Public Module SampleData
         AddColumn(dt, "City", GetType(String), "Город").ExtendedProperties("Lookups") = "Москва~Казань~Омск"
         AddColumn(dt, "RegDate", GetType(DateTime), "Дата регистрации")
         AddColumn(dt, "Email", GetType(String), "Почта")
+        AddColumn(dt, "Letter", GetType(String), "Письмо")
         For i As Integer = 0 To UBound(aCustomers)
             dt.Rows.Add(i + 1, aCustomers(i), Split("Москва~Казань~Омск", "~")(i Mod 3), New DateTime(2026, 1, 10 + i),
-                        "client" & (i + 1) & "@example.com")
+                        "client" & (i + 1) & "@example.com", DBNull.Value)
         Next
 
         dt = ds.Tables.Add("tblSettings")
@@ -94,7 +95,7 @@ Public Module SampleData
             "UDB2|SQL|Выполнить SQL|Sql|1|1|ExecuteSQL|UPDATE tblCustomers SET City = 'Омск' WHERE ID = <ID>|",
             "UDB3|Заказ|Перейти к заказу|Go|1|1|GoToTableAndRecord|GoToTableAndRecord(tblOrders, <ID>)|",
             "UDB11|Гамма|Перейти к клиенту Гамма|Go|1|1|GoToTableAndRecord|GoToTableAndRecord(tblCustomers, 3)|",
-            "UDB4|Письмо|Договор по шаблону|Doc|1|1|DocumentByTemplate|Template:=Letter.rtf, FileFormula:='Letter_' + [ID] + '.rtf'|",
+            "UDB4|Письмо|Договор по шаблону|Doc|1|1|DocumentByTemplate|Template:=Letter.rtf, FileFormula:='Letter_' + [ID] + '.rtf', SaveFileNameInField:=Letter|",
             "UDB5|Почта|Отправить письмо|Mail|1|1|SendEmail|To:=client1@example.com; client2@example.com, Subject:=Привет, Body:=Здравствуйте!|",
             "UDB6|Отчет|Открыть отчет|Report|1|1|OpenReport|Report:=Customers, ShowForm:=1|",
             "UDB7|Карточка|Открыть карточку|Card|1|1|OpenDetailsForm|tblOrders, <ID>, False|",

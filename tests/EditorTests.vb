@@ -40,8 +40,11 @@ Public Class EditorTests
         Dim sValues As String = Regex.Match(sPage, "<span id=""lblValues"">(.*?)</span>").Groups(1).Value.Replace("<br />", "|")
         Assert.Equal("OrderDate=04.01.2026|Customer=Гамма|Status=Закрыт|Amount=1000,5|Qty=2|Paid=1|CardNo=4276 0000 0000 1001|" &
                      "Note=новое|Photo=(не изменено)|Tags=опт;доставка|Contract=Contract_1.rtf|TotalCalc=2001|", sValues)
+        ' The clear marker of a picture, and a file posted for a link.
+        oBrowser.Files("mbxContract$ctl01") = "Contract_new.rtf"
         sPage = oBrowser.PostBack("Grid1", "Refresh", "hidCommon", "|Photo|")
         Assert.Contains("Photo=<br />", sPage)
+        Assert.Contains("Contract=файл Contract_new.rtf<br />", sPage)
     End Sub
 
     <Fact>

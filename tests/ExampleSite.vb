@@ -77,6 +77,8 @@ Public Class Browser
     Public Page As String = ""
     Public Url As String = ""
     Public Location As String = ""
+    ''' <summary>Files the next postback uploads: the file input's name and the file's name.</summary>
+    Public ReadOnly Files As New Dictionary(Of String, String)
 
     Public Sub New(ByVal oSite As ExampleSite)
         m_oSite = oSite
@@ -117,7 +119,16 @@ Public Class Browser
             oForm(aFields(i)) = aFields(i + 1)
         Next
         oForm.Remove("")
-        Return Answer(m_oClient.PostAsync(Url, New FormUrlEncodedContent(oForm)).Result)
+        If Files.Count = 0 Then Return Answer(m_oClient.PostAsync(Url, New FormUrlEncodedContent(oForm)).Result)
+        Dim oContent As New MultipartFormDataContent()
+        For Each oPair In oForm
+            oContent.Add(New StringContent(oPair.Value), oPair.Key)
+        Next
+        For Each oPair In Files
+            oContent.Add(New ByteArrayContent(Text.Encoding.UTF8.GetBytes("{\rtf1 " & oPair.Value & "}")), oPair.Key, oPair.Value)
+        Next
+        Files.Clear()
+        Return Answer(m_oClient.PostAsync(Url, oContent).Result)
     End Function
 
     Private Shared Function Attribute(ByVal sTag As String, ByVal sName As String) As String

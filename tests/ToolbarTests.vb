@@ -87,6 +87,7 @@ Public Class ToolbarTests
         Click(oBrowser, "Письмо")
         Dim sDocument As String = Path.Combine(m_oSite.SiteFolder, "Documents", "Letter_2.rtf")
         Assert.Contains("Dear Бета,\par City: Казань", File.ReadAllText(sDocument))
+        Assert.Contains("2|Бета|Казань|11.01.2026|client2@example.com|Letter_2.rtf", oBrowser.Rows())
         oBrowser.Open("Default.aspx?DbTable=tblCustomers")
         Assert.StartsWith("ОШИБКА: Файл-шаблон не найден", Message(oBrowser.PostBack("Grid1", "UDB_DocumentByTemplate_Template:=../web.config, FileFormula:=x.rtf_2")))
         Assert.Equal("ОШИБКА: Целевой файл не задан!", Message(oBrowser.PostBack("Grid1", "UDB_DocumentByTemplate_Template:=Letter.rtf, FileFormula:=../x.rtf_2")))
