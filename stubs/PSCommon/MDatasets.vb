@@ -173,8 +173,9 @@ Public Module MDatasets
     ''' A row of dt as text: "Field=Value" pairs joined by sDelim when bWithNames, else the values
     ''' joined by sDelim; DBNull and Byte[] values give "". The row is iRow (-1 or out of range: the
     ''' current row). With bCurrentRowFirst the row whose key ("ID", else the first column) equals the
-    ''' session's "&lt;table&gt;|KeyFieldValue" wins over iRow, since a grid's item index is only
-    ''' the position on its page. An empty or missing table gives "".
+    ''' session's "&lt;table&gt;|KeyFieldValue" (else the "ID=" of the session's "MainTableLine", the
+    ''' grid's selected item) wins over iRow, since a grid's item index is only the position on its
+    ''' page. An empty or missing table gives "".
     ''' </summary>
     Public Function GetRecordString(dt As DataTable, sDelim As String, bWithNames As Boolean, iRow As Integer,
                                     bCurrentRowFirst As Boolean) As String
@@ -188,6 +189,8 @@ Public Module MDatasets
         If dt Is Nothing OrElse dt.Columns.Count = 0 Then Return ""
         If bCurrentRowFirst AndAlso HttpContext.Current IsNot Nothing AndAlso HttpContext.Current.Session IsNot Nothing Then
             sKeyValue = CStr(HttpContext.Current.Session(dt.TableName & "|KeyFieldValue"))
+            ' Without a kept key (a new page), the grid's selected item as it was bound, in "MainTableLine".
+            If sKeyValue = "" Then sKeyValue = ReadTag(CStr(HttpContext.Current.Session("MainTableLine")), "ID", "", "=", "|", "", True)
             If sKeyValue > "" Then sKeyField = IIf(dt.Columns.Contains("ID"), "ID", dt.Columns(0).ColumnName)
         End If
         oRow = DsPickRow(dt, iRow, sKeyField, sKeyValue)

@@ -45,9 +45,9 @@ Public Module MHtml
 
     ''' <summary>
     ''' Pictures of the selected record. sPicFieldsExisting is "field|caption" joined by "~" (Byte[]
-    ''' columns). The row is dt row iSelectedIndex; when that is -1 or out of range, the current row:
-    ''' the one whose key ("ID" column, else the first column) equals the key in sCurRecordContents
-    ''' ("Field=Value|..."), else the first row. Each picture with bytes is written to
+    ''' columns). The row is the one whose key ("ID" column, else the first column) equals the key in
+    ''' sCurRecordContents ("Field=Value|...", the grid's current record), else dt row iSelectedIndex
+    ''' (a position on the grid's page), else the first row. Each picture with bytes is written to
     ''' Session("ImagesFolder") as "temp_&lt;random&gt;.jpg" and shown as &lt;img src="Images/file"&gt;
     ''' under its caption. iImageWidth &gt; 0 sets the width of the images (0: natural size).
     ''' Returns "" when no picture has bytes.
@@ -68,28 +68,19 @@ Public Module MHtml
 
         If dt Is Nothing OrElse dt.Rows.Count = 0 OrElse Trim(sPicFieldsExisting) = "" Then Return ""
 
-        If iSelectedIndex >= 0 And iSelectedIndex < dt.Rows.Count Then
-            row = dt.Rows(iSelectedIndex)
-        Else
-            sKeyField = IIf(dt.Columns.Contains("ID"), "ID", dt.Columns(0).ColumnName)
-            sKeyValue = MHtmlRecordValue(sCurRecordContents, sKeyField)
-            If sKeyValue > "" Then
-                For Each r As DataRow In dt.Rows
-                    If Trim(Convert.ToString(r(sKeyField))) = sKeyValue Then
-                        row = r
-                        Exit For
-                    End If
-                Next
-            End If
-            If row Is Nothing Then row = dt.Rows(0)
+        sKeyField = IIf(dt.Columns.Contains("ID"), "ID", dt.Columns(0).ColumnName)
+        sKeyValue = MHtmlRecordValue(sCurRecordContents, sKeyField)
+        If sKeyValue > "" Then
+            For Each r As DataRow In dt.Rows
+                If Trim(Convert.ToString(r(sKeyField))) = sKeyValue Then
+                    row = r
+                    Exit For
+                End If
+            Next
         End If
+        If row Is Nothing Then row = dt.Rows(IIf(iSelectedIndex >= 0 And iSelectedIndex < dt.Rows.Count, iSelectedIndex, 0))
 
         sFolder = CStr(HttpContext.Current.Session("ImagesFolder"))
-        If sFolder = "" Then
-            sFolder = HttpContext.Current.Server.MapPath("Images")
-        ElseIf sFolder.StartsWith("~") Then
-            sFolder = HttpContext.Current.Server.MapPath(sFolder)
-        End If
 
         For Each sEntry As String In Split(sPicFieldsExisting, "~")
             If Trim(sEntry) = "" Then Continue For
@@ -102,9 +93,9 @@ Public Module MHtml
             abBytes = CType(row(sField), Byte())
             If abBytes.Length = 0 Then Continue For
 
-            If Not Directory.Exists(sFolder) Then Directory.CreateDirectory(sFolder)
-            sFile = "temp_" & Guid.NewGuid().ToString("N") & ".jpg"
-            File.WriteAllBytes(Path.Combine(sFolder, sFile), abBytes)
+            If Not FolderExists(sFolder) Then CreateFolder(sFolder)
+            sFile = "temp_" & GetRandomString(3, 4) & ".jpg"
+            FromArrayToFile(abBytes, BuildPath(sFolder, sFile))
 
             sRows &= "<tr><td class=""CPicCaption"">" & HttpUtility.HtmlEncode(sCaption) & "</td></tr>" & vbCr
             sRows &= "<tr><td><img src=""Images/" & sFile & """ alt=""" & HttpUtility.HtmlAttributeEncode(sCaption) & """" &
