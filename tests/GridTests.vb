@@ -93,6 +93,15 @@ Public Class NavigationTests
     End Sub
 
     <Fact>
+    Public Sub TheSubTableFollowsTheRecordSelectedOnAnotherPage()
+        Dim oBrowser As New Browser(m_oSite)
+        oBrowser.Open("Default.aspx")
+        Dim sPage As String = oBrowser.PostBack("Grid1", "PageIndexChanged_1")
+        Assert.Equal("11", oBrowser.SelectedKey())
+        Assert.Contains("<tr data-key=""21""", Regex.Match(sPage, "<table id=""tblSubTable1"".*?</table>", RegexOptions.Singleline).Value)
+    End Sub
+
+    <Fact>
     Public Sub ARecordCountOnAnExactLastPageShowsNoPart()
         Dim oBrowser As New Browser(m_oSite)
         oBrowser.Open("Default.aspx")
