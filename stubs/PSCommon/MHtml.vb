@@ -69,7 +69,7 @@ Public Module MHtml
         If dt Is Nothing OrElse dt.Rows.Count = 0 OrElse Trim(sPicFieldsExisting) = "" Then Return ""
 
         sKeyField = IIf(dt.Columns.Contains("ID"), "ID", dt.Columns(0).ColumnName)
-        sKeyValue = MHtmlRecordValue(sCurRecordContents, sKeyField)
+        sKeyValue = Trim(ReadTag(sCurRecordContents, sKeyField, "", "=", "|", "", False))
         If sKeyValue > "" Then
             For Each r As DataRow In dt.Rows
                 If Trim(Convert.ToString(r(sKeyField))) = sKeyValue Then
@@ -145,7 +145,7 @@ Public Module MHtml
             Dim sCaption As String = IIf(asParts(1) > "", asParts(1), sSubTable)
             Dim sKeyField As String = asParts(2)
             Dim sBoundField As String = asParts(3)
-            Dim sMainValue As String = MHtmlRecordValue(sCurRecordContents, asParts(4))
+            Dim sMainValue As String = Trim(ReadTag(sCurRecordContents, asParts(4), "", "=", "|", "", False))
             Dim dt As DataTable = ds.Tables(sSubTable)
             Dim bSelected As Boolean = (iTab = nCurrentTab)
             Dim sRows As String = ""
@@ -212,19 +212,6 @@ Public Module MHtml
         Return "<div id=""div" & HttpUtility.HtmlAttributeEncode(sGridID) & "SubTables"" class=""CSubTables"">" & vbCr &
                "<table id=""tblSubTableTabs"" class=""CSubTableTabs"" border=""0"" cellspacing=""0"" cellpadding=""0""><tr>" & vbCr &
                sTabs & "</tr></table>" & vbCr & sDivs & "</div>" & vbCr
-    End Function
-
-    ' Value of sField in a "Field=Value|Field=Value" record line ("" when absent).
-    Private Function MHtmlRecordValue(ByVal sRecord As String, ByVal sField As String) As String
-        Dim iPos As Integer
-        If sRecord Is Nothing OrElse Trim(sField) = "" Then Return ""
-        For Each sPair As String In Split(sRecord, "|")
-            iPos = InStr(sPair, "=")
-            If iPos > 0 AndAlso String.Equals(Trim(Mid(sPair, 1, iPos - 1)), Trim(sField), StringComparison.OrdinalIgnoreCase) Then
-                Return Trim(Mid(sPair, iPos + 1))
-            End If
-        Next
-        Return ""
     End Function
 
     ' Text for a JavaScript string literal in single quotes.

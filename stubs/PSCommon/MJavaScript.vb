@@ -162,11 +162,8 @@ Public Module MJavaScript
         s &= "}" & vbCr
 
         s &= "function SubTableDelete(n, sArg) {" & vbCr
-        s &= "var sKey = SubTableSelectedKey(n);" & vbCr
-        s &= "if (sKey == '') return false;" & vbCr
-        s &= "if (!confirm('Удалить запись?')) return false;" & vbCr
-        s &= "__doPostBack('" & sGrid & "', sArg + '|' + sKey);" & vbCr
-        s &= "return false;" & vbCr
+        s &= "if (SubTableSelectedKey(n) == '' || !confirm('Удалить запись?')) return false;" & vbCr
+        s &= "return SubTableEdit(n, sArg);" & vbCr
         s &= "}" & vbCr
 
         ' The tab drawn as current goes to hidSubTableTab, so the next postback keeps it.
