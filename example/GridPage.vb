@@ -56,6 +56,12 @@ Public Class GridPage
 
     Protected Sub Grid1_ReQuery(ByVal sender As Object, ByVal e As MyDataGrid.ReQueryEventArgs) Handles Grid1.ReQuery
         m_bQueried = True
+        ' A user-defined ExecuteSQL button: its statement, the bookmarks filled by the grid, runs on the store first.
+        If e.Procedure Like "UDB_ExecuteSQL_*" Then
+            Dim sButtonName As String = "", sOption As String = "", sStatement As String = "", sLastID As String = ""
+            PSCommon.ParseUdbButtonLine(e.Procedure, sButtonName, sOption, sStatement, sLastID)
+            Service.ExecuteSQL(Replace(sStatement, Chr(145), "'"))
+        End If
         Grid1.Refresh(Query(Grid1.DbTable, Grid1.Filters, Grid1.SortedField, If(e.Procedure Like "SubTableSort_*", Mid(e.Procedure, 14), "")))
     End Sub
 

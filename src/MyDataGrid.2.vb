@@ -201,12 +201,12 @@ Partial Public Class MyDataGrid
 			OnReQuery(New ReQueryEventArgs("Refresh"))
 		ElseIf eventArgument = "AddFilter" Then
 			sDbTable = DbTable
-			m_sFilters = CStr(Page.Session(sDbTable & ".Filters"))
+			m_sFilters = CStr(Page.Session(FiltersSessionKey))
 			m_sFilters = RemoveAllEndSubstr(m_sFilters, "~")
 			m_iFiltersCount = SubstringCount(m_sFilters, "~") + 1
 			m_iFiltersCount = m_iFiltersCount + 1
 			m_sFilters = m_sFilters & IIf(m_sFilters > "", "~", "") & "0|AND||ID|Contains||"
-			Page.Session(sDbTable & ".Filters") = m_sFilters
+			Page.Session(FiltersSessionKey) = m_sFilters
 			OnReQuery(New ReQueryEventArgs("Refresh"))
 		ElseIf m_sProcedure = "DeleteFilter" Then
 		ElseIf eventArgument = "DeleteFilters" Then
@@ -217,7 +217,7 @@ Partial Public Class MyDataGrid
 
 			sDbTable = DbTable
 			If iFilterLen = 1 Then		'Удаляем крайний левый фильтр
-				m_sFilters = CStr(Page.Session(sDbTable & ".Filters"))
+				m_sFilters = CStr(Page.Session(FiltersSessionKey))
 				m_sFilters = RemoveAllEndSubstr(m_sFilters, "~")
 
 				If Contains(m_sFilters, "~") Then
@@ -226,10 +226,10 @@ Partial Public Class MyDataGrid
 					m_sFilters = ReplaceStartSubstr(m_sFilters, "1|", "0|", True)
 				End If
 
-				Page.Session(sDbTable & ".Filters") = m_sFilters
+				Page.Session(FiltersSessionKey) = m_sFilters
 				m_iFiltersCount = 1		'Иначе Ent. Управл. не обновляется
 			ElseIf iFilterLen > 1 Then	'Удаляем фильтр посередине
-				m_sFilters = CStr(Page.Session(sDbTable & ".Filters"))
+				m_sFilters = CStr(Page.Session(FiltersSessionKey))
 
 				sDelim = GetDelim(m_sFilters, "~")
 
@@ -241,7 +241,7 @@ Partial Public Class MyDataGrid
 					If iIndex = iFilterLen - 1 Then asFilters(iIndex) = ""
 				Next
 				m_sFilters = Join(asFilters, sDelim)
-				Page.Session(sDbTable & ".Filters") = m_sFilters
+				Page.Session(FiltersSessionKey) = m_sFilters
 
 				m_iFiltersCount = m_iFiltersCount - 1
 			End If
@@ -352,7 +352,7 @@ Partial Public Class MyDataGrid
 					eventArgument = sTriggersRecordset
 				End If
 
-				OnReQuery(New ReQueryEventArgs("Refresh"))
+				OnReQuery(New ReQueryEventArgs(eventArgument))
 			ElseIf StartsWith(sUdbButtonOption, "GoToTableAndRecord") Or StartsWith(sUdbButtonValue, "GoToTableAndRecord") Then
 				sText = AfterSubstr(sUdbButtonOption, "GoToTableAndRecord")
 				If sText = "" Then

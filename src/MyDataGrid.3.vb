@@ -584,7 +584,7 @@ Partial Public Class MyDataGrid
             If m_sFilters Is Nothing Then
                 m_sFilters = RequestFiltersFromForm()
                 If m_sFilters = "" Then
-                    m_sFilters = CStr(Page.Session(Me.DbTable & ".Filters"))
+                    m_sFilters = CStr(Page.Session(FiltersSessionKey))
                 End If
             End If
 
@@ -593,9 +593,17 @@ Partial Public Class MyDataGrid
 
         Set(value As String)
             m_sFilters = value
-            ' Also persists to session under "<DbTable>.Filters" so the value outlives the page.
-            Page.Session(Me.DbTable & ".Filters") = m_sFilters
+            ' Also persists to session under FiltersSessionKey so the value outlives the page.
+            Page.Session(FiltersSessionKey) = m_sFilters
         End Set
+    End Property
+
+    ' The session key of this grid's filters: the choose dialog keeps its own, as RenderFilters reads them.
+    Private ReadOnly Property FiltersSessionKey() As String
+        Get
+            If ChooseMode Then Return "ChooseMode." & Page.Session("UserId") & "." & DbTable & ".Filters"
+            Return DbTable & ".Filters"
+        End Get
     End Property
 
     <DefaultValue(False)> _
@@ -689,7 +697,7 @@ Partial Public Class MyDataGrid
             ' Session is written only for full reads outside the Load procedure, so ActiveFilters
             ' never overwrites the saved filters.
             If Not m_sProcedure = "Load" Then
-                Page.Session.Item(Me.DbTable & ".Filters") = sFilters
+                Page.Session.Item(FiltersSessionKey) = sFilters
             End If
         End If
 

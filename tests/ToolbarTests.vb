@@ -75,10 +75,15 @@ Public Class ToolbarTests
     End Sub
 
     <Fact>
-    Public Sub ExecutesSqlAsARequery()
+    Public Sub RunsTheButtonsSqlOnTheChosenRecord()
         Dim oBrowser As New Browser(m_oSite)
-        Click(oBrowser, "SQL")
-        Assert.Equal("1,2,3,4,5", oBrowser.Keys())
+        Dim sArgument As String = WebUtility.HtmlDecode(Regex.Match(oBrowser.Open("Default.aspx?DbTable=tblCustomers"), "__doPostBack\('Grid1','(UDB_ExecuteSQL_[^']*)'\)").Groups(1).Value)
+        Dim Cities = Function() String.Join(",", oBrowser.Rows().Where(Function(s) s.Contains("@")).Select(Function(s) s.Split("|"c)(2)))
+        oBrowser.PostBack("Grid1", "SelectCommand_ID=4")
+        oBrowser.PostBack("Grid1", sArgument)
+        Assert.Equal("Москва,Казань,Омск,Омск,Казань", Cities())
+        oBrowser.PostBack("Grid1", sArgument, "hidTag", "Grid1SelectedRow:ID=1")
+        Assert.Equal("Омск,Казань,Омск,Омск,Казань", Cities())
     End Sub
 
     <Fact>

@@ -1,5 +1,6 @@
 ' Stand-in for the host application's data service, the object the grid finds in Application("WS").
-' It holds the example's data in one DataSet and changes it there, so that the next requery shows the change.
+' It holds the example's data in one DataSet and changes it there, so that the next requery shows the change;
+' it runs a user-defined button's SQL in its plainest form, UPDATE <table> SET <field> = <value>[, ...] WHERE <condition>.
 Public Class DataService
 
     Private ReadOnly m_dsStore As DataSet
@@ -48,6 +49,27 @@ Public Class DataService
             Dim aRows() As DataRow = m_dsStore.Tables(sTable).Select(If(sWhere, ""))
             For Each oRow As DataRow In aRows
                 oRow.Table.Rows.Remove(oRow)
+            Next
+            Return aRows.Length
+        End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' Runs "UPDATE table SET field = value[, ...] WHERE condition" on the store: a value is a quoted text ('' for an
+    ''' apostrophe) or a plain literal, the condition a DataTable filter expression. Returns how many rows it changed.
+    ''' </summary>
+    Public Function ExecuteSQL(ByVal sSQL As String) As Integer
+        Dim oStatement As Match = Regex.Match(sSQL, "^\s*UPDATE\s+\[?(\w+)\]?\s+SET\s+(.+?)\s+WHERE\s+(.+?)\s*;?\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        If Not oStatement.Success Then Throw New NotSupportedException("Only UPDATE ... SET ... WHERE ... is run here: " & sSQL)
+        Dim oAssignments As MatchCollection = Regex.Matches(oStatement.Groups(2).Value, "\[?(\w+)\]?\s*=\s*('(?:[^']|'')*'|[^,]+?)\s*(?:,|$)")
+        SyncLock m_dsStore
+            Dim aRows() As DataRow = m_dsStore.Tables(oStatement.Groups(1).Value).Select(oStatement.Groups(3).Value)
+            For Each oRow As DataRow In aRows
+                For Each oAssignment As Match In oAssignments
+                    Dim sValue As String = oAssignment.Groups(2).Value
+                    If sValue.StartsWith("'") Then sValue = Replace(Mid(sValue, 2, Len(sValue) - 2), "''", "'")
+                    oRow(oAssignment.Groups(1).Value) = sValue
+                Next
             Next
             Return aRows.Length
         End SyncLock
