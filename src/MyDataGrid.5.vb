@@ -435,8 +435,9 @@ Partial Public Class MyDataGrid
 		writer.Write("</td>" & vbCr & "</tr>" & vbCr) ' 2010.06.10
 
 
-		' The filters row is added only when the toolbar reports more than one row.
-		If rowCount > 1 Then
+		' The filters row is added only when the toolbar reports more than one row; in choose mode
+		' the filters stand in the toolbar's row already.
+		If rowCount > 1 And Not ChooseMode Then
 			writer.Write("<tr valign=""top"">" & vbCr)
 
 			If FiltersPanel Then

@@ -29,23 +29,24 @@ Public Class ChooseTests
     <Fact>
     Public Sub ThePickerKeepsItsFiltersApartFromTheTablesGrid()
         Dim oBrowser As New Browser(m_oSite)
-        Const sPicker As String = "SelectValue.aspx?DbTable=tblCustomers&Field=Name&hidCommon=&Target=mbxCustomer"
+        Const sPicker As String = "SelectValue.aspx?DbTable=tblOrders&Field=Customer&hidCommon=&Target=mbxOrder"
         oBrowser.Open("Default.aspx?DbTable=tblCustomers")
         oBrowser.PostBack("Grid1", "ApplyFiltersClick", "chkGrid1TurnOn1", "on", "ddlGrid1Field1", "Name", "ddlGrid1Op1", "Contains", "txtGrid1Find1", "Бета")
         Assert.Equal("2", oBrowser.Keys())
-        oBrowser.Open(sPicker)
+        oBrowser.Open("SelectValue.aspx?DbTable=tblCustomers&Field=Name&hidCommon=&Target=mbxCustomer")
         Assert.Equal("1,2,3,4,5", oBrowser.Keys())
-        oBrowser.PostBack("Grid1", "ApplyFiltersClick", "chkGrid1TurnOn1", "on", "ddlGrid1Field1", "City", "ddlGrid1Op1", "=", "txtGrid1Find1", "Омск")
-        Assert.Equal("3", oBrowser.Keys())
+        ' The picker draws its filters once, in the toolbar's row.
+        Assert.Single(Regex.Matches(oBrowser.Open(sPicker), "id=""ddlGrid1Field1"""))
+        oBrowser.PostBack("Grid1", "ApplyFiltersClick", "chkGrid1TurnOn1", "on", "ddlGrid1Field1", "Customer", "ddlGrid1Op1", "Contains", "txtGrid1Find1", "Бета")
+        Assert.Equal("6,7,8,9,10", oBrowser.Keys())
         Dim sPage As String = oBrowser.Open(sPicker)
-        Assert.Equal("3", oBrowser.Keys())
+        Assert.Equal("6,7,8,9,10", oBrowser.Keys())
         Assert.Matches("id=""chkGrid1TurnOn1""[^>]* checked", sPage)
-        Assert.Contains("value=""Омск""", sPage)
-        oBrowser.Open("Default.aspx?DbTable=tblCustomers")
-        Assert.Equal("2", oBrowser.Keys())
+        Assert.Contains("value=""Бета""", sPage)
+        Assert.Contains("всего 25 (показано 10)", oBrowser.Open("Default.aspx"))
         oBrowser.Open(sPicker)
         oBrowser.PostBack("Grid1", "DeleteFilters", "chkGrid1TurnOn1", "", "ddlGrid1Field1", "", "ddlGrid1Op1", "", "txtGrid1Find1", "")
-        Assert.Equal("1,2,3,4,5", oBrowser.Keys())
+        Assert.Equal("1,2,3,4,5,6,7,8,9,10", oBrowser.Keys())
     End Sub
 
     <Fact>
