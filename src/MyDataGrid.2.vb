@@ -200,7 +200,6 @@ Partial Public Class MyDataGrid
 			Page.Application("WS").DeleteRecords(DbTable, WHERE)
 			OnReQuery(New ReQueryEventArgs("Refresh"))
 		ElseIf eventArgument = "AddFilter" Then
-			sDbTable = DbTable
 			m_sFilters = CStr(Page.Session(FiltersSessionKey))
 			m_sFilters = RemoveAllEndSubstr(m_sFilters, "~")
 			m_iFiltersCount = SubstringCount(m_sFilters, "~") + 1
@@ -215,7 +214,6 @@ Partial Public Class MyDataGrid
 		ElseIf eventArgument Like "DeleteFilter#*" Then
 			iFilterLen = CInt(GetFirstNumber(eventArgument))
 
-			sDbTable = DbTable
 			If iFilterLen = 1 Then		'Удаляем крайний левый фильтр
 				m_sFilters = CStr(Page.Session(FiltersSessionKey))
 				m_sFilters = RemoveAllEndSubstr(m_sFilters, "~")
