@@ -926,9 +926,9 @@ Public Class MyBox
                 cboDropDown = New DropDownList()
                 cboDropDown.Height = Unit.Pixel(22)
                 cboDropDown.AutoPostBack = False
-                ' This handler replaces the whole value of the page-wide hidCommon field with the
-                ' selected value. The clear buttons and the picker use the same field.
-                cboDropDown.Attributes.Add("onchange", "hidCommon.value=this.value;")
+                ' This handler puts the selected value at the head of the page-wide hidCommon field and
+                ' keeps the "|field|" markers that the clear buttons append after it.
+                cboDropDown.Attributes.Add("onchange", "hidCommon.value=this.value+hidCommon.value.replace(/^[^|]*/,'');")
                 Controls.Add(cboDropDown)
                 cboDropDown.Visible = True
             Case enMainType.CheckBoxList
@@ -1372,12 +1372,11 @@ Public Class MyBox
                 'In this case the user is able to enter a '%'-character and leave the control.
                 'The search will be conducted with "like '%xxx%'" in the SQL WHERE-condition.
                 m_bChooseButton = CBoolPS(ChooseButtonOrDropDownLogic(m_sLookupsTable))
-                ' This branch sets the MainType property and m_bChooseButton rather than the
-                ' return value. Init then assigns MainType again from what is returned here.
+                ' A choose button goes with a TextBox, else the field gets a drop-down.
                 If m_bChooseButton Then
-                    MainType = MyBox.enMainType.TextBox
+                    GetMyBoxMainType = MyBox.enMainType.TextBox
                 Else
-                    MainType = MyBox.enMainType.DropDown
+                    GetMyBoxMainType = MyBox.enMainType.DropDown
                 End If
             ElseIf sFieldType = "String" And m_bWrapText Then
                 'N многострочный текст (TextArea); _ 

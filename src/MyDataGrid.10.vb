@@ -140,7 +140,9 @@ Partial Public Class MyDataGrid
 
 
                 sCaption = MMisc.GetFieldCaption(Me, sField)
-                If CStr(monLeftPanelCalendar.SelectedDate) > "" Then
+                ' The calendar always holds a day, today until one is clicked: it filters when it was
+                ' clicked (its handler passes no sender) or when the filters hold its date already.
+                If sender Is Nothing OrElse InStr("~" & Filters, "~1|AND||" & sField & "|=|") > 0 Then
                     sValue = monLeftPanelCalendar.SelectedDate
                     sValue = Format(CDate(sValue), "dd.MM.yyyy")
                     sNewFilter = "1|AND||" & sField & "|=|" & sValue & "|"
@@ -148,6 +150,8 @@ Partial Public Class MyDataGrid
                 End If
 
             Else 'from comboboxes
+                ' Lists were made only for the fields with lookups, each named after its field.
+                If lstLeftPanelFilters(j).DataTextField <> sField Then Continue For
                 sCaption = lstLeftPanelFilters(j).DataValueField
                 If Not lstLeftPanelFilters(j).SelectedItem Is Nothing Then
                     sValue = lstLeftPanelFilters(j).Text

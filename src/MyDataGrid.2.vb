@@ -78,7 +78,7 @@ Partial Public Class MyDataGrid
 
 			If sSelectedRecordID > "" Then
 				'Если событие вызвано кликом пользовательской кнопки
-				If eventArgument Like "*_#*" Then
+				If eventArgument Like "*_#*" And Not eventArgument Like "PageIndexChanged_*" Then	' A pager link's number is a page, not a record
 					'Заменяем ID строки в именах кнопок кликнутой строкой
 					eventArgument = BeforeSubstrRev(eventArgument, "_") & "_" & sSelectedRecordID
 				ElseIf eventArgument Like "UDB_GoToTableAndRecord_*" Then

@@ -383,7 +383,7 @@ Partial Public Class MyDataGrid
     <DefaultValue(True)> _
     Public Property RecordCountVisible() As Boolean
         Get
-            Return CBool(Trim(Left(CStr(ViewState("RecordCountVisible") & " 0"), 5)))
+            Return CBool(Trim(Left(CStr(ViewState("RecordCountVisible") & " 1"), 5)))
         End Get
 
         Set(value As Boolean)
@@ -452,7 +452,7 @@ Partial Public Class MyDataGrid
     <DefaultValue(True)> _
     Public Property RecordSelectors() As Boolean
         Get
-            Return CBool(Trim(Left(CStr(ViewState("RecordSelectors") & " 0"), 5)))
+            Return CBool(Trim(Left(CStr(ViewState("RecordSelectors") & " 1"), 5)))
         End Get
 
         Set(value As Boolean)
@@ -694,9 +694,9 @@ Partial Public Class MyDataGrid
 
         ' Not called on Load.
         If bOnlyActive = False Then
-            ' Session is written only for full reads outside the Load procedure, so ActiveFilters
-            ' never overwrites the saved filters.
-            If Not m_sProcedure = "Load" Then
+            ' Session is written only for full reads outside the Load procedure of a form that holds
+            ' filter rows, so ActiveFilters and a form without them never overwrite the saved filters.
+            If Not m_sProcedure = "Load" And Page.Request.Form("txt" & MStrings.AfterCapital(Me.ID, True) & "Find1") IsNot Nothing Then
                 Page.Session.Item(FiltersSessionKey) = sFilters
             End If
         End If

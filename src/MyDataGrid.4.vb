@@ -144,7 +144,8 @@ Partial Public Class MyDataGrid : Inherits WebControl : Implements IPostBackEven
         sUserIdOrRole = HttpContext.Current.Session("UserIdOrRole")
 
         sTableName = HttpContext.Current.Session("DbTable")
-        ' The table name from the session overrides the control's own DbTable.
+        ' The table name from the session, when it holds one, overrides the control's own DbTable.
+        If sTableName = "" Then sTableName = DbTable
         DbTable = sTableName
 
         Settings = FillDictionaryByDataTable(dsSource.Tables("tblSettings"))
@@ -475,7 +476,7 @@ Partial Public Class MyDataGrid : Inherits WebControl : Implements IPostBackEven
 
         SourceTable = GetSourceDataTable()
 
-        If SourceTable.Rows.Count > 0 Then
+        If SourceTable IsNot Nothing AndAlso SourceTable.Rows.Count > 0 Then
             Me.Page.Session("MainTableRow") = SourceTable.Rows(0)
         End If
 
@@ -533,9 +534,9 @@ Partial Public Class MyDataGrid : Inherits WebControl : Implements IPostBackEven
                         Dim lnkButton As LinkButton = _
                             CType(objPageLink, LinkButton)
 
-                        ' Pager text is one-based, so link "3" maps to index 2. Text that isn't a
-                        ' number gives Val 0 and an index of -1.
-                        iPageLinkIndex = Val(lnkButton.Text) - 1
+                        ' The link's argument is its one-based page, so link "3" maps to index 2; an
+                        ' ellipsis link carries the first page of the range it opens.
+                        iPageLinkIndex = Val(lnkButton.CommandArgument) - 1
 
                         ' Returning MyPostBack's result from onclick replaces the link's default
                         ' postback with one that carries the page index.

@@ -438,9 +438,9 @@ Partial Public Class MyDataGrid
 		' The filters row is added only when the toolbar reports more than one row; in choose mode
 		' the filters stand in the toolbar's row already.
 		If rowCount > 1 And Not ChooseMode Then
-			writer.Write("<tr valign=""top"">" & vbCr)
 
 			If FiltersPanel Then
+				writer.Write("<tr valign=""top"">" & vbCr)
 
 				writer.Write("" _
 				& vbCr & "<td>" _
@@ -543,7 +543,7 @@ Partial Public Class MyDataGrid
 
 		grdMain.RenderControl(writer)
 
-		If HorizontalScrollBar Then
+		If HorizontalScrollBar And HorizontalScrollBarHeight > 0 Then
 			writer.Write("</div>" _
 						& vbCr)
 		End If

@@ -166,7 +166,7 @@ Partial Public Class MyDataGrid
         sScript += "chk = document.getElementById('chk" & AfterCapital(ID, True) & "TurnOn' + i);" & vbCr
         sScript += "if (chk) chk.checked = false;" & vbCr
         sScript += "ddl = document.getElementById('ddl" & AfterCapital(ID, True) & "Field' + i);" & vbCr
-        sScript += "ddl.selectedindex = 0;" & vbCr
+        sScript += "ddl.selectedIndex = 0;" & vbCr
         sScript += "ddl = document.getElementById('ddl" & AfterCapital(ID, True) & "Op' + i);" & vbCr
         sScript += "ddl.value = '';" & vbCr
         sScript += "txt = document.getElementById('txt" & AfterCapital(ID, True) & "Find' + i);" & vbCr

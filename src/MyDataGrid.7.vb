@@ -182,7 +182,8 @@ Partial Public Class MyDataGrid
                         'если toolbar-кнопка отображается верху таблицы и включены подстановки в угловых скобках,
                         'то подстановка табличных переменных данными 
                         sLine2 = ReplaceSomethingInAngles(sUdb, DataSourceTable, "NULL", "", "")
-                        sUdb = sLine2
+                        ' The record's values put in here are cleaned as the line was above.
+                        sUdb = HttpUtility.HtmlAttributeEncode(Replace(Replace(sLine2, """", ""), "'", Chr(145)))
                     End If
                 End If
             End If

@@ -334,8 +334,8 @@ SkipIfNull:
         sLeftPanelFilters = Mid(sLeftPanelFilters, 3)
         bLeftPanelCalendar = bLeftPanelCalendar And sLeftPanelFilters > ""
 
-        writer.Write("<td valign=""top"" rowspan=""9"" style=""padding-top: 5px; padding-right: 10px;"">" & vbCr)
         If bLeftPanelCalendar Then
+            writer.Write("<td valign=""top"" rowspan=""9"" style=""padding-top: 5px; padding-right: 10px;"">" & vbCr)
             a_sFilters = Split(sLeftPanelFilters, "~")
 
             For iFilter = 0 To UBound(a_sFilters)

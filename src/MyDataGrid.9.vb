@@ -49,10 +49,10 @@ Partial Public Class MyDataGrid
                 sFieldCaption = ""
                 sFieldExcepted = "0"
                 arrCols = Split(arrRows(i), sColDelim) 'columns
-                ' Each row needs at least three "|"-separated items, or indexing fails.
+                ' A row without its third "|"-separated item keeps "0", as CreateColumns reads it.
                 sDbFieldName = arrCols(0)
                 sFieldCaption = arrCols(1)
-                sFieldExcepted = arrCols(2)
+                If UBound(arrCols) >= 2 Then sFieldExcepted = arrCols(2)
 
                 'Add field property to line
                 If bFields Then sRowString += sDbFieldName
@@ -193,8 +193,8 @@ Partial Public Class MyDataGrid
         sBackColors = GridColBackColors
         sForeColors = GridColForeColors
         sFieldVisible = GridColVisible  'proworkerid=0;proKWookEresp=0;proAddress=0;progodid=0
-        ' ID is treated as hidden only when "ID=0" is the first item of the setting.
-        m_bInvisibleID = StartsWith(sFieldVisible, "ID=0", False)
+        ' ID is hidden when the setting holds "ID=0", as the columns are hidden below.
+        m_bInvisibleID = InStr(";" & sFieldVisible, ";ID=0") > 0
 
         iLastIndex = tb.Columns.Count
         For icb = 0 To iLastIndex - 1

@@ -44,6 +44,25 @@ Public Class FilterTests
     End Sub
 
     <Fact>
+    Public Sub TheLeftPanelsListFiltersAloneAndItsFilterOutlivesASort()
+        Dim oBrowser As New Browser(m_oSite)
+        oBrowser.Open("Default.aspx?DbTable=tblCustomers")
+        oBrowser.PostBack("lstLeftPanelFilters0", "", "lstLeftPanelFilters0", "Омск")
+        Assert.Equal("3", oBrowser.Keys())
+        oBrowser.PostBack("Grid1", "SortCommand_Name")
+        Assert.Equal("3", oBrowser.Keys())
+    End Sub
+
+    <Fact>
+    Public Sub ALeftPanelFieldWithoutLookupsTakesNoList()
+        Dim oBrowser As New Browser(m_oSite)
+        oBrowser.Open("HostCalls.aspx?UserIdOrRole=17&Setting=17.tblCustomers.LeftPanelFilters&Value=" & Uri.EscapeDataString("1|RegDate~Name~City"))
+        oBrowser.Open("Default.aspx?DbTable=tblCustomers")
+        oBrowser.PostBack("lstLeftPanelFilters0", "", "lstLeftPanelFilters0", "Казань")
+        Assert.Equal("2,5", oBrowser.Keys())
+    End Sub
+
+    <Fact>
     Public Sub DeletesAMiddleFilterThenTheFirst()
         Dim oBrowser As New Browser(m_oSite)
         oBrowser.Open("Default.aspx")

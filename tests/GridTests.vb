@@ -37,6 +37,11 @@ Public Class ShowTableTests
     End Sub
 
     <Fact>
+    Public Sub AGridLeftAtItsDefaultsShowsTheRecordCount()
+        Assert.Contains("всего 25 (показано 10)", New Browser(m_oSite).Open("HostCalls.aspx"))
+    End Sub
+
+    <Fact>
     Public Sub ProgressBarWidthIsValueOfMax()
         Dim sPage As String = New Browser(m_oSite).Open("Default.aspx")
         Assert.Contains("width=""48%"" id=""Progress1""", sPage)
@@ -90,6 +95,25 @@ Public Class NavigationTests
         Assert.Equal("25", oBrowser.SelectedKey())
         oBrowser.PostBack("Grid1", "MoveFirst")
         Assert.Equal("1", oBrowser.SelectedKey())
+        ' A row chosen on the client does not change the page number a pager link posts.
+        oBrowser.PostBack("Grid1", "PageIndexChanged_1", "hidTag", "Grid1SelectedRow:ID=3")
+        Assert.Equal("11,12,13,14,15,16,17,18,19,20", oBrowser.Keys())
+    End Sub
+
+    <Fact>
+    Public Sub AnEllipsisLinkOpensTheNextPages()
+        Dim oBrowser As New Browser(m_oSite)
+        oBrowser.Open("HostCalls.aspx?WebPageSize=1")
+        Dim sPage As String = oBrowser.Open("Default.aspx?DbTable=tblOrderItems")
+        oBrowser.PostBack("Grid1", Regex.Match(sPage, "MyPostBack\(&#39;Grid1&#39;, &#39;(PageIndexChanged_-?\d+)&#39;\);""[^>]*>\.\.\.<").Groups(1).Value)
+        Assert.Equal("26", oBrowser.Keys())
+    End Sub
+
+    <Fact>
+    Public Sub AGridSentToAnotherTableReadsThatTablesSettings()
+        Dim sPage As String = New Browser(m_oSite).Open("HostCalls.aspx?DbTable=tblCustomers&Navigate=tblOrders")
+        Assert.Contains("class=""CTableCaption"">Заказы<", sPage)
+        Assert.Contains("всего 25 (показано 10)", sPage)
     End Sub
 
     <Fact>

@@ -8,7 +8,7 @@
 <input type="hidden" id="hidCommon" runat="server" />
 <input type="hidden" id="hidTag" name="hidTag" />
 <input type="hidden" id="hidSubTableTab" name="hidSubTableTab" />
-<dx:MyDataGrid ID="Grid1" runat="server" RecordSelectors="true" RecordCountVisible="true" />
+<dx:MyDataGrid ID="Grid1" runat="server" RecordSelectors="true" />
 <asp:PlaceHolder ID="phBoxes" runat="server" />
 <asp:PlaceHolder ID="phRuleBoxes" runat="server" />
 <asp:Label ID="lblMessage" runat="server" />

@@ -19,6 +19,11 @@ Public Class HostCallsPage
         MyBase.OnPreInit(e)
         If Request.QueryString("UserID") IsNot Nothing Then Session("UserID") = CInt(Request.QueryString("UserID"))
         If Request.QueryString("PermissionsByRoles") IsNot Nothing Then Session("PermissionsByRoles") = CBool(Request.QueryString("PermissionsByRoles"))
+        If Request.QueryString("UserIdOrRole") IsNot Nothing Then Session("UserIdOrRole") = Request.QueryString("UserIdOrRole")
+        If Request.QueryString("WebPageSize") IsNot Nothing Then Session("WebPageSize") = CInt(Request.QueryString("WebPageSize"))
+        ' ?Setting=&Value= puts a setting into the store and ?Run= runs an UPDATE on it, as the host's own editors would.
+        If Request.QueryString("Setting") IsNot Nothing Then Service.Store.Tables("tblSettings").Rows.Add(Request.QueryString("Setting"), Request.QueryString("Value"))
+        If Request.QueryString("Run") IsNot Nothing Then Service.ExecuteSQL(Request.QueryString("Run"))
     End Sub
 
     Protected phRuleBoxes As PlaceHolder
@@ -29,6 +34,8 @@ Public Class HostCallsPage
     ''' <summary>Editors of the kinds the example's table lacks: a date editor, a check box and a read-only view.</summary>
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
         MyBase.OnInit(e)
+        ' ?Navigate= : the host's navigator sends the grid to another table.
+        If Request.QueryString("Navigate") IsNot Nothing Then Session("DbTable") = Request.QueryString("Navigate")
         phRuleBoxes.Controls.Add(m_oDateBox)
         phRuleBoxes.Controls.Add(m_oCheckBox)
         phRuleBoxes.Controls.Add(m_oViewBox)

@@ -87,6 +87,17 @@ Public Class ToolbarTests
     End Sub
 
     <Fact>
+    Public Sub ARecordsQuotesStayInsideItsButton()
+        Dim oBrowser As New Browser(m_oSite)
+        oBrowser.Open("HostCalls.aspx?UserID=17&Setting=17.tblOrders.ToolbarFullString&Value=" & Uri.EscapeDataString("Refresh||Обновить|REFRESH|1|1|||~UDB1|Форма|Открыть форму|Form|1|1|ShowForm|<Note>|") &
+                      "&Run=" & Uri.EscapeDataString("UPDATE tblOrders SET Note = 'Заказ ""Д''Артаньяна""' WHERE ID = 1"))
+        Dim sArgument As String = Regex.Match(oBrowser.Open("Default.aspx"), "onclick=""__doPostBack\('Grid1','(UDB_ShowForm_[^']*)'\)""").Groups(1).Value
+        oBrowser.PostBack("Grid1", WebUtility.HtmlDecode(sArgument))
+        Assert.EndsWith("/Details.aspx", oBrowser.Location)
+        Assert.Equal("Заказ Д" & Chr(145) & "Артаньяна", oBrowser.SessionValue("CustomForm"))
+    End Sub
+
+    <Fact>
     Public Sub MakesADocumentByItsTemplate()
         Dim oBrowser As New Browser(m_oSite)
         Click(oBrowser, "Письмо")
