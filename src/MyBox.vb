@@ -926,9 +926,9 @@ Public Class MyBox
                 cboDropDown = New DropDownList()
                 cboDropDown.Height = Unit.Pixel(22)
                 cboDropDown.AutoPostBack = False
-                ' This handler puts the selected value at the head of the page-wide hidCommon field and
-                ' keeps the "|field|" markers that the clear buttons append after it.
-                cboDropDown.Attributes.Add("onchange", "hidCommon.value=this.value+hidCommon.value.replace(/^[^|]*/,'');")
+                ' This handler replaces the value of the page-wide hidCommon field with the selected
+                ' value, keeping the "|field|" markers that the clear buttons append to it.
+                cboDropDown.Attributes.Add("onchange", "hidCommon.value=this.value+(hidCommon.value.match(/\|[^|:]+\|/g)||[]).join('');")
                 Controls.Add(cboDropDown)
                 cboDropDown.Visible = True
             Case enMainType.CheckBoxList

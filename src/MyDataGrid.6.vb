@@ -64,9 +64,10 @@ Partial Public Class MyDataGrid
             sScript += "        if (oTargCtl) {" & vbCr
             sScript += "            oTargCtl.value = sRet;" & vbCr
             sScript += "            var hid = window.opener.document.getElementById('hidCommon');" & vbCr
-            sScript += "            if (hid) hid.value = sRetLine;" & vbCr
+            sScript += "            if (hid) hid.value = sRetLine + (hid.value.match(/\|[^|:]+\|/g) || []).join('');" & vbCr
             ' The opener receives the chosen value in the target control, the caption line in
-            ' hidCommon, and the argument 'ChoosenSet_' plus the target id.
+            ' hidCommon (its editors' "|field|" clear markers kept after it), and the argument
+            ' 'ChoosenSet_' plus the target id.
             sScript += "            window.opener.__doPostBack(0, 'ChoosenSet_' + sTargCtl);" & vbCr
             sScript += "        }" & vbCr
             sScript += "    }" & vbCr

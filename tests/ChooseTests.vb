@@ -66,5 +66,14 @@ Public Class ChooseTests
         Dim sPage As String = oBrowser.PostBack("0", "ChoosenSet_mbxCustomer", "mbxCustomer$ctl00", "Гамма", "hidCommon", "Клиент:Гамма|Город:Омск|")
         Assert.Contains("Customer=Гамма<br />", sPage)
         Assert.Contains("id=""mbxCustomer"" type=""text"" value=""Гамма""", sPage)
+        ' The picker's TrDblClick, run on an opener whose picture was cleared first: the clear marker stays.
+        Dim sScript As String = Regex.Match(New Browser(m_oSite).Open("SelectValue.aspx?DbTable=tblCustomers&Field=Name&hidCommon=&Target=mbxCustomer"), "function TrDblClick\(tr\) \{.*?window\.close\(\);\s*\}", RegexOptions.Singleline).Value
+        Dim sHidCommon As String = Browser.RunScript("var hidCommon = {value: '|Photo|'}, box = {value: ''}, location = {href: 'x&Target=mbxCustomer'};" &
+            "var window = {close: function () {}, opener: {__doPostBack: function () {}, document: {getElementById: function (s) { return s == 'hidCommon' ? hidCommon : box; }}}};" &
+            "function ReadTag() { return 2; } function Cell(s) { return {innerHTML: s, innerText: s}; }" &
+            "var tr = {cells: [Cell(''), Cell('3'), Cell('Гамма')], parentNode: {parentNode: {rows: [{cells: [Cell(''), Cell('№'), Cell('Клиент')]}]}}};" &
+            sScript & " TrDblClick(tr); process.stdout.write(hidCommon.value);")
+        sPage = oBrowser.PostBack("0", "ChoosenSet_mbxCustomer", "mbxCustomer$ctl00", "Гамма", "hidCommon", sHidCommon)
+        Assert.Contains("Photo=<br />", sPage)
     End Sub
 End Class

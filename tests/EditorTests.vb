@@ -12,22 +12,6 @@ Public Class EditorTests
         Return Regex.Match(sPage, "<span id=""mbx" & sField & "_lbl" & sField & """.*?(?=<span id=""mbx\w+_lbl|<span id=""lblMessage"")", RegexOptions.Singleline).Value
     End Function
 
-    ''' <summary>What hidCommon holds after an editor's script ran on it in node, as in a browser, with this.value given.</summary>
-    Private Shared Function AfterScript(ByVal sScript As String, ByVal sHidCommon As String, ByVal sValue As String) As String
-        Dim sFile As String = Path.GetTempFileName()
-        File.WriteAllText(sFile, "var hidCommon = {value: '" & sHidCommon & "'}; (function () {" & WebUtility.HtmlDecode(sScript) &
-                          "}).call({value: '" & sValue & "'}); process.stdout.write(hidCommon.value);")
-        Dim oInfo As New ProcessStartInfo("node", sFile)
-        oInfo.UseShellExecute = False
-        oInfo.RedirectStandardOutput = True
-        oInfo.StandardOutputEncoding = Text.Encoding.UTF8
-        Using oNode As Process = Process.Start(oInfo)
-            AfterScript = oNode.StandardOutput.ReadToEnd()
-            oNode.WaitForExit()
-        End Using
-        File.Delete(sFile)
-    End Function
-
     <Fact>
     Public Sub DrawsAnEditorPerFieldType()
         Dim sPage As String = New Browser(m_oSite).Open("Default.aspx")
@@ -57,7 +41,8 @@ Public Class EditorTests
         Assert.Equal("OrderDate=04.01.2026|Customer=Гамма|Status=Закрыт|Amount=1000,5|Qty=2|Paid=1|CardNo=4276 0000 0000 1001|" &
                      "Note=новое|Photo=(не изменено)|Tags=опт;доставка|Contract=Contract_1.rtf|TotalCalc=2001|", sValues)
         ' The clear marker of a picture, kept when a drop-down is changed after it, and a file posted for a link.
-        Dim sHidCommon As String = AfterScript(Regex.Match(Editor(sPage, "Status"), "onchange=""([^""]*)""").Groups(1).Value, "|Photo|", "Закрыт")
+        Dim sHidCommon As String = Browser.RunScript("var hidCommon = {value: '|Photo|'}; (function () {" & WebUtility.HtmlDecode(Regex.Match(Editor(sPage, "Status"), "onchange=""([^""]*)""").Groups(1).Value) &
+                                                     "}).call({value: 'Закрыт'}); process.stdout.write(hidCommon.value);")
         oBrowser.Files("mbxContract$ctl01") = "Contract_new.rtf"
         sPage = oBrowser.PostBack("Grid1", "Refresh", "hidCommon", sHidCommon)
         Assert.Contains("Photo=<br />", sPage)

@@ -173,6 +173,21 @@ Public Class Browser
         Return CInt(Regex.Match(Page, "всего (\d+)").Groups(1).Value)
     End Function
 
+    ''' <summary>Runs a page's script in node, as a browser would run it, with the stand-ins it is given; returns what it writes.</summary>
+    Public Shared Function RunScript(ByVal sScript As String) As String
+        Dim sFile As String = Path.GetTempFileName()
+        File.WriteAllText(sFile, sScript)
+        Dim oInfo As New ProcessStartInfo("node", sFile)
+        oInfo.UseShellExecute = False
+        oInfo.RedirectStandardOutput = True
+        oInfo.StandardOutputEncoding = Text.Encoding.UTF8
+        Using oNode As Process = Process.Start(oInfo)
+            RunScript = oNode.StandardOutput.ReadToEnd()
+            oNode.WaitForExit()
+        End Using
+        File.Delete(sFile)
+    End Function
+
     Public Function SelectedKey() As String
         Return Rows().Where(Function(s) s.StartsWith("*")).Select(Function(s) s.Substring(1).Split("|"c)(0)).FirstOrDefault()
     End Function
