@@ -318,8 +318,8 @@ SkipIfNull:
         Dim sFilterLine, sFA, sFieldCapt, sDataTypeName, sActiveFilters As String
 
         bLeftPanelCalendar_out = False
-        ' It returns False without writing anything when no fields are given or no source table is
-        ' found.
+        ' It returns False without writing anything when no fields are given, no source table is
+        ' found or the first character turns the panel off.
         If sLeftPanelFilters = "" Then Exit Function
 
         sFilterLine = ""
