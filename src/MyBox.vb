@@ -411,9 +411,6 @@ Public Class MyBox
 
 #Region "Properties"
 
-    ''' <summary>
-    ''' Values must match the numbers GetMyBoxMainType returns.
-    ''' </summary>
     Public Enum enMainType
         TextBox = 0
         MultilinedTextBox = 1
@@ -1348,24 +1345,24 @@ Public Class MyBox
     End Sub
 
     ''' <summary>
-    ''' Maps a field to an enMainType number, and the numbers must stay equal to the enum values. In
-    ''' edit mode a Boolean or binary type wins over any lookups; in view mode lookups and formulas
-    ''' are checked first. Neither branch returns 5, so date fields become TextBox.
+    ''' Maps a field to an enMainType. In edit mode a Boolean or binary type wins over any lookups;
+    ''' in view mode lookups and formulas are checked first. Neither branch returns DateOrTime, so
+    ''' date fields become TextBox.
     ''' </summary>
     Private Function GetMyBoxMainType(ByVal bOnlyView As Boolean, ByVal sField As String, ByVal sFieldType As String, ByVal lFieldSize As Integer, ByVal sMultipleCheckDelim As String, ByVal sLookups As String, ByVal sLookupsTable As String) As Integer
 
         If Not bOnlyView Then
             If sFieldType = "Boolean" Then
                 'C Чекбоксы (CheckBoxes);
-                GetMyBoxMainType = 4
+                GetMyBoxMainType = enMainType.CheckBox
             ElseIf sFieldType = "Byte[]" Or sFieldType = "LongVarBinary" Then
                 'I картинки (PictureBox)
-                GetMyBoxMainType = 6
+                GetMyBoxMainType = enMainType.Picture
             ElseIf sMultipleCheckDelim > "" Then
-                GetMyBoxMainType = 3
+                GetMyBoxMainType = enMainType.CheckBoxList
             ElseIf sLookups > "" Then
                 'В Составные ключи (List boxes - checklist);
-                GetMyBoxMainType = 2
+                GetMyBoxMainType = enMainType.DropDown
             ElseIf sLookupsTable > "" Then
                 'This happens when there are a lot of values
                 '  Or, when its too cumbersome to show the list, say a list of users in the WorkManager etc.
@@ -1374,78 +1371,78 @@ Public Class MyBox
                 m_bChooseButton = CBoolPS(ChooseButtonOrDropDownLogic(m_sLookupsTable))
                 ' A choose button goes with a TextBox, else the field gets a drop-down.
                 If m_bChooseButton Then
-                    GetMyBoxMainType = MyBox.enMainType.TextBox
+                    GetMyBoxMainType = enMainType.TextBox
                 Else
-                    GetMyBoxMainType = MyBox.enMainType.DropDown
+                    GetMyBoxMainType = enMainType.DropDown
                 End If
             ElseIf sFieldType = "String" And m_bWrapText Then
                 'N многострочный текст (TextArea); _ 
                 '  такая высота, как на форме. _
                 '  Нормальный перенос строк
-                GetMyBoxMainType = 1
+                GetMyBoxMainType = enMainType.MultilinedTextBox
             ElseIf sFieldType = "String" Then
                 'Е теекст (TextBox - text), если TextAlign Left;
-                GetMyBoxMainType = 0
+                GetMyBoxMainType = enMainType.TextBox
             ElseIf sFieldType = "Int16" Or sFieldType = "Int32" Then
                 'Е теекст (TextBox - text), если TextAlign Right;
-                GetMyBoxMainType = 0
+                GetMyBoxMainType = enMainType.TextBox
             ElseIf sFieldType = "Currency" Or sFieldType = "Double" Or sFieldType = "Single" _
                 Or sFieldType = "Numeric" Or sFieldType = "Decimal" Then
                 'Е теекст (TextBox - text), если TextAlign Right;
-                GetMyBoxMainType = 0
+                GetMyBoxMainType = enMainType.TextBox
             ElseIf sFieldType = "DateTime" Or sFieldType = "DBTimeStamp" Then
                 'Е теекст (TextBox - text), если TextAlign Right;
-                GetMyBoxMainType = 0
+                GetMyBoxMainType = enMainType.TextBox
             Else
                 'A пароли
-                GetMyBoxMainType = 0
+                GetMyBoxMainType = enMainType.TextBox
             End If
         Else
             If sMultipleCheckDelim > "" Then
-                GetMyBoxMainType = 3
+                GetMyBoxMainType = enMainType.CheckBoxList
             ElseIf sLookups > "" Then
                 'В Составные ключи (List boxes - checklist);
-                GetMyBoxMainType = 2
+                GetMyBoxMainType = enMainType.DropDown
             ElseIf LikesAny(sLookupsTable, True, New String() {"Формула: *", "FORMULA: *"}) Then
                 'R Формула: ...
                 '  Common logic: Find the combobox in DDLs, if not - in frmF, if not in cmnDream. 
                 '  Use the formula of the combobox to define type:
                 If StartsWith(Mid(sLookupsTable, 10), "SELECT * ") Then
                     'F теекст ---  read-only (TextBox - ReadOnly property set to object).
-                    GetMyBoxMainType = 0
+                    GetMyBoxMainType = enMainType.TextBox
                 Else
                     ' "FORMULA: " and "Формула: " are both nine characters, so Mid from 10 tests
                     ' the query itself. A query not starting with "SELECT * " is shown as a
                     ' drop-down.
-                    GetMyBoxMainType = 2
+                    GetMyBoxMainType = enMainType.DropDown
                 End If
             ElseIf sFieldType = "String" And m_bWrapText Then
                 'N многострочный текст (TextArea); _ 
                 '  такая высота, как на форме. _
                 '  Нормальный перенос строк
-                GetMyBoxMainType = 1
+                GetMyBoxMainType = enMainType.MultilinedTextBox
             ElseIf sFieldType = "String" Then
                 'F теекст ---  read-only (TextBox - ReadOnly property set to object).
-                GetMyBoxMainType = 0
+                GetMyBoxMainType = enMainType.TextBox
             ElseIf sFieldType = "Boolean" Then
                 'C Чекбоксы (CheckBoxes);
-                GetMyBoxMainType = 4
+                GetMyBoxMainType = enMainType.CheckBox
             ElseIf sFieldType = "DateTime" Or sFieldType = "DBTimeStamp" Then
                 'Е теекст (TextBox - text), если TextAlign Right;
-                GetMyBoxMainType = 0
+                GetMyBoxMainType = enMainType.TextBox
             ElseIf sFieldType = "Int16" Or sFieldType = "Int32" Then
                 'F теекст ---  read-only (TextBox - ReadOnly property set to object).
-                GetMyBoxMainType = 0
+                GetMyBoxMainType = enMainType.TextBox
             ElseIf sFieldType = "Currency" Or sFieldType = "Double" Or sFieldType = "Single" _
             Or sFieldType = "Numeric" Or sFieldType = "Decimal" Then
                 'F теекст ---  read-only (TextBox - ReadOnly property set to object).
-                GetMyBoxMainType = 0
+                GetMyBoxMainType = enMainType.TextBox
             ElseIf sFieldType = "Byte[]" Or sFieldType = "LongVarBinary" Then
                 'I картинки (PictureBox)
-                GetMyBoxMainType = 6
+                GetMyBoxMainType = enMainType.Picture
             Else
                 'A пароли
-                GetMyBoxMainType = 0
+                GetMyBoxMainType = enMainType.TextBox
             End If
         End If
 

@@ -138,13 +138,13 @@ Partial Public Class MyDataGrid
 
         'Дублирование записи по запросу
         sScript += "function Duplicate() {" & vbCr
-        sScript += "if (confirm('Дублировать текущую запись?')) {" & vbCr
+        sScript += "if (confirm('" & DUPLICATE_CONFIRM & "')) {" & vbCr
         sScript += "__doPostBack('" & ID & "','Duplicate_" & sKeyFieldValue & "');" & vbCr
         sScript += "} else {return false;}}" & vbCr
 
         'Удаление записи по запросу
         sScript += "function Delete() {" & vbCr
-        sScript += "if (confirm('Удалить текущую запись?')) {" & vbCr
+        sScript += "if (confirm('" & DELETE_CONFIRM & "')) {" & vbCr
         sScript += "__doPostBack('" & ID & "','Delete_" & sKeyFieldValue & "');}" & vbCr
         sScript += "else {return false;}}" & vbCr
 

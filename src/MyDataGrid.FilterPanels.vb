@@ -77,7 +77,7 @@ Partial Public Class MyDataGrid
             sOut &= "<table border=""0"" id=""tbl" & MStrings.AfterCapital(Me.ID, True) &
                     "Filters"" cellspacing=""1"" style=""caret-color: transparent; margin:2px 0px 2px 2px;"">" &
                     vbCr
-            sOut &= "<tr><td colspan=""9""><b>Фильтры:</b></td></tr>" & vbCr
+            sOut &= "<tr><td colspan=""9""><b>" & FILTERS_WORD & "</b></td></tr>" & vbCr
             Dim bFilterLineExists As Boolean
             Dim sFilterTR As String
             Dim sCheckBoxHTML As String
@@ -286,7 +286,7 @@ SkipIfNull:
                     ' cell to keep the columns aligned.
                     If sButton = "" Then
                         sButton = "<input type=""button"" id=""" & sCtrlID & """ name=""" & sCtrlID & """"
-                        sButton &= " value=""ОБНОВИТЬ"" class=""CFindButton"" title=""Применить фильтры"""
+                        sButton &= " value=""" & APPLY_FILTERS_WORD & """ class=""CFindButton"" title=""Применить фильтры"""
                         sButton &= " onclick=""__doPostBack('" & ID & "','ApplyFiltersClick')"" />"
                         sFilterTR &= "<td align=""left"">" & sButton & "</td>" & vbCr
                     Else
@@ -543,7 +543,7 @@ SkipIfNull:
             iCol = MGrid.GetFirstVisibleColIndex(grdMain)
             ' The sigma is set before the loop. If the first visible column is also a sum column,
             ' the loop blanks the sigma again.
-            grdMain.Columns(iCol).FooterText = "∑"
+            grdMain.Columns(iCol).FooterText = TOTAL_WORD
 
             grdMain.Columns(iCol).FooterStyle.HorizontalAlign = grdMain.Columns(iCol).ItemStyle.HorizontalAlign
             For iColIndex = 0 To UBound(m_a_sSumColumns)

@@ -412,17 +412,17 @@ Partial Public Class MyDataGrid
             Dim iRecordCount As Integer = Me.RecordCount
             Dim iRecordsShown As Integer
             Dim sKey As String = ""
-            Dim sReturn As String = "всего " & iRecordCount
+            Dim sReturn As String = TOTAL_REC_WORD & " " & iRecordCount
             ' A single row whose ID field is empty is reported as "всего 0", not as one record.
             If iRecordCount = 1 Then
                 sKey = CStr(MDatasets.GetFieldValue(Me.DataSourceTable, "ID", -1, "", "", False, Nothing, False, False, "", False, "", False, 0))
                 If sKey = "" Then
-                    sReturn = "всего 0"
+                    sReturn = TOTAL_REC_WORD & " 0"
                     Return sReturn
                 End If
             End If
 
-            sReturn = "всего " & iRecordCount
+            sReturn = TOTAL_REC_WORD & " " & iRecordCount
             If grdMain.AllowPaging Then
                 If grdMain.CurrentPageIndex = grdMain.PageCount - 1 Then
                     ' On the last page only the remainder is shown, e.g. 45 records with PageSize
@@ -437,7 +437,7 @@ Partial Public Class MyDataGrid
 
                 ' The suffix appears only when some rows but not all are on screen.
                 If iRecordsShown > 0 AndAlso iRecordsShown < iRecordCount Then
-                    sReturn &= " (показано " & iRecordsShown & ")"
+                    sReturn &= " (" & SHOWN_REC_WORD & " " & iRecordsShown & ")"
                 End If
             End If
 

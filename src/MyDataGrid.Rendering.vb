@@ -603,7 +603,7 @@ Partial Public Class MyDataGrid
 		If RecordCount = 0 Then
 			sResponse = "<tr>" & vbCr
 			sResponse = sResponse & "<td class=""" & IIf(MessageCssClass > "", MessageCssClass, CssClass) & """>" & "<br />" & vbCr
-			sResponse = sResponse & "<b><div style=""color:Gray;"">" & "Нет записей" & "</div></b>" & vbCr
+			sResponse = sResponse & "<b><div style=""color:Gray;"">" & NOROWS_MESSAGE & "</div></b>" & vbCr
 			sResponse = sResponse & "</td>" & vbCr
 			sResponse = sResponse & "</tr>" & vbCr
 			writer.Write(sResponse)
