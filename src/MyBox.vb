@@ -985,7 +985,7 @@ Public Class MyBox
     Protected Overrides Sub Render(ByVal writer As System.Web.UI.HtmlTextWriter)
 
         Dim sHtml As String = ""
-        Dim bExists As Boolean
+        Dim bPositioned As Boolean
 
         Dim lOldLeft As Integer = 0
         Dim lLeft As Integer
@@ -1001,13 +1001,13 @@ Public Class MyBox
         ' Positioning applies only when left or top is non-zero; 0 and empty both mean unset. Left
         ' "120" and top "40" give "position:absolute;left:120px;top:40px;". Width and height are
         ' written only inside this positioned div.
-        bExists = lLeft <> 0 Or lTop <> 0
+        bPositioned = lLeft <> 0 Or lTop <> 0
 
         If Me.m_sField = "AgeNowCalc" Then
 
         End If
 
-        If bExists Then
+        If bPositioned Then
             sHtml &= "<DIV style=""white-space:nowrap;"
 
             sHtml = sHtml & "position:absolute;"
@@ -1226,7 +1226,7 @@ Public Class MyBox
         ' Closes the editor div; the positioned DIV, if any, closes after it.
         writer.WriteLine("</div>")
 
-        If bExists Then
+        If bPositioned Then
             writer.WriteLine("</DIV>")
         End If
 

@@ -16,7 +16,7 @@ Partial Public Class MyDataGrid
 #Region "Variables"
 #End Region
 
-#Region "Clay Scripts"
+#Region "Client Scripts"
     Private Sub AddClientScripts()
         On Error Resume Next
 
@@ -45,9 +45,9 @@ Partial Public Class MyDataGrid
             sScript += "if (iColIndex < 0) iColIndex=0;" & vbCr
             sScript += "var sRet = ''; var sColCap = ''; var sTdVal = ''; var sRetLine = '';" & vbCr
             sScript += "sRet = tr.cells[iColIndex].innerHTML;" & vbCr
-            sScript += "var iСells = tr.cells.length - 1;" & vbCr
+            sScript += "var iCells = tr.cells.length - 1;" & vbCr
             sScript += "var tbl = tr.parentNode.parentNode;" & vbCr
-            sScript += "for (var i = iColIndex; i <= iСells; i++) {" & vbCr
+            sScript += "for (var i = iColIndex; i <= iCells; i++) {" & vbCr
             sScript += "    sColCap = tbl.rows[0].cells[i].innerText;" & vbCr
             sScript += "    sTdVal = tr.cells[i].innerText;" & vbCr
             ' Each cell from the chosen column to the end adds "caption:value|". For example,
@@ -328,7 +328,7 @@ Partial Public Class MyDataGrid
     End Sub
 #End Region
 
-#Region "Clay Toolbar"
+#Region "Toolbar"
     Private Sub RenderToolbar(ByRef writer As System.Web.UI.HtmlTextWriter, Optional ByRef iVisibleButtonsCount_out As Integer = 0)
         On Error Resume Next
 
@@ -359,14 +359,14 @@ Partial Public Class MyDataGrid
         Dim iToolbarCaptionsVisible As Integer
 
 
-        Dim sPostChar As String
+        Dim sIdAfterCapital As String
         Dim sUserID As String = HttpContext.Current.Session("UserID")
         Dim bPermissionsByRoles As Boolean = HttpContext.Current.Session("PermissionsByRoles")
         Dim sUserRole As String = HttpContext.Current.Session("UserRole")
         ' Settings keys start with the role when permissions are by roles, and with the user ID
         ' otherwise.
         Dim sUID As String = IIf(bPermissionsByRoles = True, sUserRole, sUserID)
-        sPostChar = AfterCapital(Me.ID, True)
+        sIdAfterCapital = AfterCapital(Me.ID, True)
 
         'Определяется системная кастомизация панели инструментов
         sTableInfoKey = sUID & "." & DbTable
@@ -389,7 +389,7 @@ Partial Public Class MyDataGrid
         End If
 
         'Формирование дополнительной части <table:>
-        sToolbarHtml = "<table border=""0"" id=""tbl" & sPostChar & "Toolbar"" " &
+        sToolbarHtml = "<table border=""0"" id=""tbl" & sIdAfterCapital & "Toolbar"" " &
                        "cellspacing=""2"" " &
                        "style=""caret-color: transparent; margin:2px 0px 2px 2px; width: 1%;"">" & vbCr
 
@@ -525,22 +525,22 @@ Partial Public Class MyDataGrid
     Public Sub ParseToolbarButtonLine(ByVal sLine As String, ByRef sKey_out As String, ByRef sCaption_out As String, ByRef sToolTipText_out As String, ByRef sImageOrIcoFile_out As String, ByRef bVisible_out As Boolean, ByRef bEnabled_out As Boolean, ByRef sCommand_out As String, ByRef sParameter_out As String, ByRef sHotKey_out As String)
         On Error Resume Next
 
-        Dim sButtons() As String
-        sButtons = Split(sLine, "|")
-        sKey_out = sButtons(0)
-        sCaption_out = sButtons(1)
-        sToolTipText_out = sButtons(2)
-        sImageOrIcoFile_out = sButtons(3)
-        bVisible_out = Val(sButtons(4))
-        bEnabled_out = Val(sButtons(5))
-        If UBound(sButtons) >= 6 Then
-            sCommand_out = sButtons(6)
+        Dim sButtonFields() As String
+        sButtonFields = Split(sLine, "|")
+        sKey_out = sButtonFields(0)
+        sCaption_out = sButtonFields(1)
+        sToolTipText_out = sButtonFields(2)
+        sImageOrIcoFile_out = sButtonFields(3)
+        bVisible_out = Val(sButtonFields(4))
+        bEnabled_out = Val(sButtonFields(5))
+        If UBound(sButtonFields) >= 6 Then
+            sCommand_out = sButtonFields(6)
         End If
-        If UBound(sButtons) >= 7 Then
-            sParameter_out = sButtons(7)
+        If UBound(sButtonFields) >= 7 Then
+            sParameter_out = sButtonFields(7)
         End If
-        If UBound(sButtons) >= 8 Then
-            sHotKey_out = sButtons(8)
+        If UBound(sButtonFields) >= 8 Then
+            sHotKey_out = sButtonFields(8)
         End If
     End Sub
 

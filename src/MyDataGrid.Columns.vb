@@ -124,7 +124,7 @@ Partial Public Class MyDataGrid
     Private Function GetFieldByCaption(sFieldCaption As String) As String
         Dim sFieldsFullString As String
         Dim sLine As String
-        Dim sReturnString As String
+        Dim sCaptionEnd As String
 
         sFieldsFullString = GetFieldsFullString(True, True, False)
 
@@ -135,10 +135,10 @@ Partial Public Class MyDataGrid
             ' searching for "|caption~" matches only a whole caption. Example:
             ' "~ID|Code~Name|Title~" with "|Title~" gives "~ID|Code~Name", and the text after
             ' the last "~" is "Name".
-            sReturnString = "|" & sFieldCaption & "~"
+            sCaptionEnd = "|" & sFieldCaption & "~"
 
             sFieldsFullString =
-                BeforeSubstr(sLine, sReturnString, False, 1, True, True, False, 0)
+                BeforeSubstr(sLine, sCaptionEnd, False, 1, True, True, False, 0)
             sFieldsFullString = AfterSubstrRev(sFieldsFullString, "~", True, False, False, -1, 0)
         End If
 
@@ -149,13 +149,13 @@ Partial Public Class MyDataGrid
 
         Dim i, cLinkButton As Integer
         Dim bUnique, bRequired, bVisible As Boolean
-        Dim Конфиденциальная As String
-        Dim Тип_столбца As Object
+        Dim sConfidential As String
+        Dim oColumn As Object
         Dim sTableName As String
-        Dim sen_fieldtype As String
+        Dim sColumnType As String
         Dim bcol As ButtonColumn
         Dim tb As DataTable
-        Dim icb, iLastField As Integer
+        Dim iCol, iLastField As Integer
         Dim cfield, cfieldcaption, cfieldtype As String
         Dim sFormat As String = "" 'Формат ячеек
         Dim sNetFormat As String
@@ -197,7 +197,7 @@ Partial Public Class MyDataGrid
         m_bInvisibleID = InStr(";" & sFieldVisible, ";ID=0") > 0
 
         iLastIndex = tb.Columns.Count
-        For icb = 0 To iLastIndex - 1
+        For iCol = 0 To iLastIndex - 1
 
             cfield = "" 'column DB name
             cfieldtype = "" 'column DB type
@@ -210,15 +210,15 @@ Partial Public Class MyDataGrid
             sFormat = ""
             sNetFormat = ""
 
-            cfield = tb.Columns(icb).ColumnName
-            cfieldtype = tb.Columns(icb).DataType.Name
+            cfield = tb.Columns(iCol).ColumnName
+            cfieldtype = tb.Columns(iCol).DataType.Name
             bIsCalcField = IsCalcField(cfield)
 
             ' Byte[] columns never become grid columns. They are only recorded as
             ' "field|caption" in m_sPicFieldsExisting, joined by "~".
             If cfieldtype = "Byte[]" Then
                 'Collect list of existing image fields
-                cfieldcaption = tb.Columns(icb).Caption
+                cfieldcaption = tb.Columns(iCol).Caption
                 If IsPicField(cfield, "", True) Then
                     m_sPicFieldsExisting = IIf(m_sPicFieldsExisting > "", m_sPicFieldsExisting & "~", "") _
                          & cfield & "|" & cfieldcaption
@@ -228,7 +228,7 @@ Partial Public Class MyDataGrid
                 If cfield Like "*Date" Then
                 End If
 
-                cfieldcaption = tb.Columns(icb).Caption 'in XML it gives caption
+                cfieldcaption = tb.Columns(iCol).Caption 'in XML it gives caption
                 If NumericOrDateFieldType(cfieldtype) Then
                     sNetFormat = DbTable & "." & cfield & ".Format"
 
@@ -246,89 +246,89 @@ Partial Public Class MyDataGrid
                     End If
                 End If
 
-                Конфиденциальная = ReadExtendedProperty(tb.Columns(icb), "Confidential", False)
+                sConfidential = ReadExtendedProperty(tb.Columns(iCol), "Confidential", False)
 
                 ' Val returns 0 for text that is not numeric, so only the value 2 gives a
                 ' hyperlink column. Any other value gives a bound column.
-                cLinkButton = Val(ReadExtendedProperty(tb.Columns(icb), "LinkButton", False))
-                bUnique = ReadExtendedProperty(tb.Columns(icb), "Unique", True)
-                bRequired = ReadExtendedProperty(tb.Columns(icb), "Required", True)
+                cLinkButton = Val(ReadExtendedProperty(tb.Columns(iCol), "LinkButton", False))
+                bUnique = ReadExtendedProperty(tb.Columns(iCol), "Unique", True)
+                bRequired = ReadExtendedProperty(tb.Columns(iCol), "Required", True)
 
                 ' The same field supplies both the link target and the shown text.
                 If cLinkButton = 2 Then
-                    Тип_столбца = New HyperLinkColumn
-                    Тип_столбца.DataNavigateUrlField = cfield
-                    Тип_столбца.DataTextField = cfield
+                    oColumn = New HyperLinkColumn
+                    oColumn.DataNavigateUrlField = cfield
+                    oColumn.DataTextField = cfield
                 Else
-                    Тип_столбца = New BoundColumn
-                    Тип_столбца.DataField = cfield
+                    oColumn = New BoundColumn
+                    oColumn.DataField = cfield
                 End If
 
-                sen_fieldtype = TypeName(Тип_столбца)
-                Тип_столбца.HeaderText = IIf(cfieldcaption > "", cfieldcaption, cfield)
-                Тип_столбца.SortExpression = cfield
+                sColumnType = TypeName(oColumn)
+                oColumn.HeaderText = IIf(cfieldcaption > "", cfieldcaption, cfield)
+                oColumn.SortExpression = cfield
                 'This include sort sign
-                If Тип_столбца.SortExpression > "" AndAlso Тип_столбца.SortExpression = sSortedFields Then
-                    Тип_столбца.HeaderText += IIf(bSortDes, m_cSortSignDES, m_cSortSignASC)
+                If oColumn.SortExpression > "" AndAlso oColumn.SortExpression = sSortedFields Then
+                    oColumn.HeaderText += IIf(bSortDes, m_cSortSignDES, m_cSortSignASC)
                 End If
 
                 If Not grdMain.AllowSorting Then
-                    If sen_fieldtype = "BoundColumn" Then
-                        'Тип_столбца.SortExpression завелись баги - поэтому не используется
+                    If sColumnType = "BoundColumn" Then
+                        'oColumn.SortExpression завелись баги - поэтому не используется
                     End If
                     ' Headers of a grid without sorting are shaded gray.
-                    CType(Тип_столбца, DataGridColumn).HeaderStyle.BackColor = Drawing.Color.LightGray
+                    CType(oColumn, DataGridColumn).HeaderStyle.BackColor = Drawing.Color.LightGray
                 End If
-                Тип_столбца.FooterStyle.CssClass = "CGridFooter"
+                oColumn.FooterStyle.CssClass = "CGridFooter"
 
                 ' Confidential columns get no type-based alignment or data format.
-                If Конфиденциальная = "1" Then
+                If sConfidential = "1" Then
                 Else
                     Select Case cfieldtype
                         Case "String"
                         Case "DateTime"
-                            Тип_столбца.ItemStyle.HorizontalAlign = HorizontalAlign.Right
+                            oColumn.ItemStyle.HorizontalAlign = HorizontalAlign.Right
 
                             ' With no configured format, dates show as day.month.year
                             ' hours:minutes.
                             sDataFormat = IIf(sFormat > "", "{0:" & sFormat & "}",
                                                             "{0:dd.MM.yyyy HH:mm}")
-                            Тип_столбца.DataFormatString = sDataFormat
+                            oColumn.DataFormatString = sDataFormat
                         Case "Int16", "Int32", "Int64", "Integer", "Long",
                              "BigInt", "SmallInt", "TinyInt"
-                            Тип_столбца.ItemStyle.HorizontalAlign = HorizontalAlign.Right
+                            oColumn.ItemStyle.HorizontalAlign = HorizontalAlign.Right
                         Case "Double", "Single", "Decimal", "Currency", "Money", "Numeric"
                             'numeric, integer.
                             If sFormat > "" Then
                                 sDataFormat = "{0:" & sFormat & "}"
-                                Тип_столбца.DataFormatString = sDataFormat
+                                oColumn.DataFormatString = sDataFormat
                                 ' These two format names keep the cell on one line.
-                                If EqualsAny(sFormatString, New String() {"Standard", "Основной"}) Then Тип_столбца.ItemStyle.Wrap = False
+                                If EqualsAny(sFormatString, New String() {"Standard", "Основной"}) Then oColumn.ItemStyle.Wrap = False
                             Else
                                 If Not bIsCalcField Then
                                     sDataFormat = "{0:N}"
-                                    Тип_столбца.DataFormatString = sDataFormat
+                                    oColumn.DataFormatString = sDataFormat
                                 End If
                             End If
-                            Тип_столбца.ItemStyle.HorizontalAlign = HorizontalAlign.Right
+                            oColumn.ItemStyle.HorizontalAlign = HorizontalAlign.Right
                         Case "Boolean"
-                            Тип_столбца.ItemStyle.HorizontalAlign = HorizontalAlign.Center
+                            oColumn.ItemStyle.HorizontalAlign = HorizontalAlign.Center
                         Case "Byte[]"
                     End Select
                 End If
 
-                Тип_столбца.HeaderStyle.HorizontalAlign = Тип_столбца.ItemStyle.HorizontalAlign
-                Тип_столбца.FooterStyle.HorizontalAlign = Тип_столбца.ItemStyle.HorizontalAlign
+                oColumn.HeaderStyle.HorizontalAlign = oColumn.ItemStyle.HorizontalAlign
+                oColumn.FooterStyle.HorizontalAlign = oColumn.ItemStyle.HorizontalAlign
 
                 ' add formatting for unique fields
                 If bUnique AndAlso cfield <> "ID" Then
-                    Тип_столбца.HeaderStyle.Font.Underline = True
-                    Тип_столбца.HeaderStyle.Font.Bold = True
+                    oColumn.HeaderStyle.Font.Underline = True
+                    oColumn.HeaderStyle.Font.Bold = True
                 End If
 
                 'Colors for readonly calculated fields
                 If bIsCalcField Then
-                    Тип_столбца.ItemStyle.CssClass = "CCalcField"
+                    oColumn.ItemStyle.CssClass = "CCalcField"
                 End If
 
                 ' Color settings are space-separated "field=color" pairs. The padding spaces
@@ -337,16 +337,16 @@ Partial Public Class MyDataGrid
                 sColorString = AfterAndBeforeSubstr(" " & sBackColors & " ", " " & cfield & "=", " ", True, False, False, False, 1, "")
                 sForeColorString = AfterAndBeforeSubstr(" " & sForeColors & " ", " " & cfield & "=", " ", True, False, False, False, 1, "")
                 If sColorString > "" Then
-                    Тип_столбца.ItemStyle.BackColor = ConvertColorToHtml(sColorString)
+                    oColumn.ItemStyle.BackColor = ConvertColorToHtml(sColorString)
                 End If
                 If sForeColorString > "" Then
-                    Тип_столбца.ItemStyle.ForeColor = ConvertColorToHtml(sForeColorString)
+                    oColumn.ItemStyle.ForeColor = ConvertColorToHtml(sForeColorString)
                 End If
 
-                grdMain.Columns.Add(Тип_столбца)
+                grdMain.Columns.Add(oColumn)
                 'Hide column with Invisible subproperty
                 If InStr(";" & sFieldVisible, ";" & cfield & "=0") > 0 Then
-                    Тип_столбца.Visible = False
+                    oColumn.Visible = False
                 End If
 
                 'Строка свойств колонок
@@ -376,11 +376,11 @@ Partial Public Class MyDataGrid
             arrFields = Split(sFieldsLine, "~")
             iLastField = UBound(arrFields)
 
-            For icb = 0 To iLastField
+            For iCol = 0 To iLastField
                 cfield = ""
                 cfieldcaption = ""
                 bVisible = False
-                sExtPropString = arrFields(icb)
+                sExtPropString = arrFields(iCol)
                 arrProps = Split(sExtPropString, "|")
                 cfield = arrProps(0)
                 If UBound(arrProps) >= 1 Then

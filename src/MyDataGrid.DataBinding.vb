@@ -23,7 +23,7 @@ Partial Public Class MyDataGrid : Inherits WebControl : Implements IPostBackEven
         ' Any failing step here is skipped and the next one still runs, so a missing table or
         ' property leaves defaults in place instead of throwing.
         On Error Resume Next
-        Dim sFieldsName As String
+        Dim sError As String
         Dim sFieldsFullString As String
         Dim sTableName As String
         Dim bDataBound As Boolean
@@ -72,7 +72,7 @@ Partial Public Class MyDataGrid : Inherits WebControl : Implements IPostBackEven
         grdMain.DataBind()
 
         If Err.Number <> 0 Then
-            sFieldsName = CStr(Err.Number) & ": " & Err.Description
+            sError = CStr(Err.Number) & ": " & Err.Description
         End If
 
         ' A new data source may have fewer pages, so a page index past the last page restarts at 0,
@@ -133,7 +133,7 @@ Partial Public Class MyDataGrid : Inherits WebControl : Implements IPostBackEven
 
     Public Sub ReadSettings(dsSource As DataSet)
         On Error Resume Next
-        Dim k As String
+        Dim sFilters As String
         Dim v As String
         Dim sUserIdOrRole As String
         Dim sTableName As String
@@ -180,12 +180,12 @@ Partial Public Class MyDataGrid : Inherits WebControl : Implements IPostBackEven
         If Not ChooseMode Then  ' to Edit or Add
             ' Filters kept in the session for this table take precedence; the stored per-user
             ' setting is only a fallback.
-            k = CStr(Page.Session(sTableName & ".Filters"))
-            If k = "" Then
-                k = HttpContext.Current.Session("UserId") & "." & sTableName & ".Filters"
-                k = GetDicItem(Settings, k, "")
+            sFilters = CStr(Page.Session(sTableName & ".Filters"))
+            If sFilters = "" Then
+                sFilters = HttpContext.Current.Session("UserId") & "." & sTableName & ".Filters"
+                sFilters = GetDicItem(Settings, sFilters, "")
             End If
-            Filters = k
+            Filters = sFilters
         End If
 
         Totals = GetDicItem(Settings, sTableName & ".Totals", "")

@@ -309,13 +309,13 @@ SkipIfNull:
     Private Function RenderLeftPanelAndTree(
         ByRef writer As HtmlTextWriter, ByVal sLeftPanelFilters As String, Optional ByRef bLeftPanelCalendar_out As Boolean = False) As Boolean
 
-        Dim iFirstFilterLine As Integer
+        Dim iList As Integer
         Dim a_sFilters() As String
         Dim bLeftPanelCalendar, bGoodDT As Boolean
         Dim dt As DataTable
         Dim iFilter, iItems, iHeight As Integer
         Dim sOut As String = ""
-        Dim sFilterLine, sFA, sFieldCapt, sDataTypeName, sActiveFilters As String
+        Dim sFilterLine, sCalendarDate, sFieldCapt, sDataTypeName, sActiveFilters As String
 
         bLeftPanelCalendar_out = False
         ' It returns False without writing anything when no fields are given, no source table is
@@ -324,7 +324,7 @@ SkipIfNull:
 
         sFilterLine = ""
         sFieldCapt = ""
-        sFA = ""
+        sCalendarDate = ""
         dt = GetSourceDataTable()
         If dt Is Nothing Then Exit Function
 
@@ -366,12 +366,12 @@ SkipIfNull:
                         ' value of the stored "=" condition on this field, but only when the
                         ' filter string starts with that checked line.
                         If m_sFilters = "" Then
-                            sFA = Format(Now(), "dd.MM.yyyy")
+                            sCalendarDate = Format(Now(), "dd.MM.yyyy")
                         ElseIf m_sFilters Like "1|AND||" & sFilterLine & "|=|*" Then
-                            sFA = AfterAndBeforeSubstr(m_sFilters, "|=|", "|", True, False, False, True, 1, "")
+                            sCalendarDate = AfterAndBeforeSubstr(m_sFilters, "|=|", "|", True, False, False, True, 1, "")
                         End If
-                        If IsDate(sFA) Then
-                            monLeftPanelCalendar.SelectedDate = CType(sFA, Date)
+                        If IsDate(sCalendarDate) Then
+                            monLeftPanelCalendar.SelectedDate = CType(sCalendarDate, Date)
                         End If
                         monLeftPanelCalendar.RenderControl(writer)
                         bLeftPanelCalendar_out = True
@@ -379,35 +379,35 @@ SkipIfNull:
                 Else
                     If lstLeftPanelFilters Is Nothing Then
                     Else
-                        ' iFirstFilterLine counts the lists drawn so far, apart from iFilter. The
+                        ' iList counts the lists drawn so far, apart from iFilter. The
                         ' n-th non-date field uses list n-1.
-                        If iFirstFilterLine > 0 Then
+                        If iList > 0 Then
                             writer.Write("<br><br>")
                         ElseIf bLeftPanelCalendar_out Then
                             writer.Write("<br>")
                         End If
                         writer.Write("<div style=""padding-bottom: 4px;""><b>" & sFieldCapt & ":</b></div>" & vbCr)
                         If lstLeftPanelFilters.GetUpperBound(0) >= 0 Then
-                            lstLeftPanelFilters(iFirstFilterLine).Width = Unit.Pixel(175)
-                            iItems = lstLeftPanelFilters(iFirstFilterLine).Items.Count
+                            lstLeftPanelFilters(iList).Width = Unit.Pixel(175)
+                            iItems = lstLeftPanelFilters(iList).Items.Count
                             ' About 16.5 px per item plus 5. For 10 items that is 170 px. For 3
                             ' items, 54.5 rounds to even, giving 54.
                             iHeight = CInt(iItems * 16.5 + 5)
                             If iHeight > 0 Then
-                                lstLeftPanelFilters(iFirstFilterLine).Height = Unit.Pixel(iHeight)
+                                lstLeftPanelFilters(iList).Height = Unit.Pixel(iHeight)
                             End If
 
-                            sActiveFilters = GetGetActiveFiltersFromFiltersLine(Filters)
+                            sActiveFilters = GetActiveFiltersFromFiltersLine(Filters)
                             ' When no filter is active, any selection left from an earlier request
                             ' is cleared.
-                            If sActiveFilters = "" AndAlso lstLeftPanelFilters(iFirstFilterLine).SelectedItem IsNot Nothing Then
+                            If sActiveFilters = "" AndAlso lstLeftPanelFilters(iList).SelectedItem IsNot Nothing Then
                                 'Active filters line is empty
                                 'So, unselect any selected filter
-                                lstLeftPanelFilters(iFirstFilterLine).SelectedIndex = -1
+                                lstLeftPanelFilters(iList).SelectedIndex = -1
                             End If
 
-                            lstLeftPanelFilters(iFirstFilterLine).RenderControl(writer)
-                            iFirstFilterLine += 1
+                            lstLeftPanelFilters(iList).RenderControl(writer)
+                            iList += 1
                         End If
                     End If
                 End If

@@ -173,8 +173,8 @@ Partial Public Class MyDataGrid
         Dim sNewDocumentName As String = ""
         Dim sFileFormula As String
 
-        Dim sFilterExpression As String
-        Dim vInitialFilterExpression As String
+        Dim sTemplateFile As String
+        Dim sExtension As String
 
         Dim bCreateDocument As Boolean
         Dim bBatchProcessing As Boolean
@@ -187,7 +187,7 @@ Partial Public Class MyDataGrid
 
 
         sSelectedID = AfterSubstrRev(eventArgument, "_")
-        sFilterExpression = GetStartingFilePath(AfterSubstr(eventArgument, "Template:="), vInitialFilterExpression)
+        sTemplateFile = GetStartingFilePath(AfterSubstr(eventArgument, "Template:="), sExtension)
 
 
         sFileFormula = AfterSubstr(eventArgument, "FileFormula:=")
@@ -211,31 +211,31 @@ Partial Public Class MyDataGrid
             End If
         End If
         If sNewDocumentName = "" Then
-            sNewDocumentName = sFilterExpression
+            sNewDocumentName = sTemplateFile
             'Убрать слово шаблон
-            sNewDocumentName = BeforeSubstr(sNewDocumentName, vInitialFilterExpression)
+            sNewDocumentName = BeforeSubstr(sNewDocumentName, sExtension)
             sNewDocumentName = Replace(sNewDocumentName, "Шаблон", "", , , vbTextCompare)
             sNewDocumentName = Replace(sNewDocumentName, "Template", "", , , vbTextCompare)
             'Убрать сзади и спереди нижнее подчеркивание
             sNewDocumentName = RemoveStartAndEndSubstrs(sNewDocumentName, "_", "_")
-            sNewDocumentName = FirstCharToCapital(sNewDocumentName) & "_" & GetRandomString(3, 3) & vInitialFilterExpression
+            sNewDocumentName = FirstCharToCapital(sNewDocumentName) & "_" & GetRandomString(3, 3) & sExtension
         End If
 
         If sNewDocumentName > "" Then
             sNewDocumentName = EnsureFullFileName(sNewDocumentName, sDocumentsFolder)
-            sFilterExpression = EnsureFullFileName(sFilterExpression, sTemplatesFolder)
+            sTemplateFile = EnsureFullFileName(sTemplateFile, sTemplatesFolder)
             If Not IsPathInFolder(sNewDocumentName, sDocumentsFolder) Then
                 Page.Session("Message") = "ОШИБКА: Целевой файл не задан!"
-            ElseIf IsPathInFolder(sFilterExpression, sTemplatesFolder) AndAlso FileExists(sFilterExpression) Then
+            ElseIf IsPathInFolder(sTemplateFile, sTemplatesFolder) AndAlso FileExists(sTemplateFile) Then
                 bCreateDocument = True
                 bBatchProcessing = False
                 Dim sSaveFileNameInField As String
                 sSaveFileNameInField = AfterSubstr(eventArgument, "SaveFileNameInField:=")
                 sSaveFileNameInField = BeforeNearestSubstr(sSaveFileNameInField, True, ",", "_")
 
-                sResult = Page.Application("WS").ExportToRtf(sUserID, sDbTable, sSelectedID, sFilterExpression, sNewDocumentName, bCreateDocument, bBatchProcessing, False, sSaveFileNameInField)
+                sResult = Page.Application("WS").ExportToRtf(sUserID, sDbTable, sSelectedID, sTemplateFile, sNewDocumentName, bCreateDocument, bBatchProcessing, False, sSaveFileNameInField)
             Else
-                Page.Session("Message") = "ОШИБКА: Файл-шаблон не найден " & sFilterExpression
+                Page.Session("Message") = "ОШИБКА: Файл-шаблон не найден " & sTemplateFile
             End If
         Else
             Page.Session("Message") = "ОШИБКА: Целевой файл не задан!"
@@ -258,55 +258,55 @@ Partial Public Class MyDataGrid
     Private Function DoOpenDetailsForm(ByVal eventArgument As String)
         On Error Resume Next
 
-        Dim sRelationName As String = ""
-        Dim sCurrentTables As String = ""
-        Dim ShowSubTables As Boolean
-        Dim sIDParentTable As String = ""
-        Dim sLink As String = ""
+        Dim sButtonName As String = ""
+        Dim sUdbButtonOption As String = ""
+        Dim bShowSubTables As Boolean
+        Dim sLastID As String = ""
+        Dim sUdbButtonValue As String = ""
 
         Dim sLink2 As String
 
         Dim sWhere As String
-        Dim sNewID As String
-        Dim sIDName As String
+        Dim sDbTable As String
+        Dim sShowSubTables As String
         Dim sIDValue As String = ""
 
-        ParseUdbButtonLine(eventArgument, sRelationName, sCurrentTables, sLink, sIDParentTable)
+        ParseUdbButtonLine(eventArgument, sButtonName, sUdbButtonOption, sUdbButtonValue, sLastID)
 
-        Dim iFinishPosition As Integer
+        Dim iCommaPos As Integer
 
-        sNewID = BeforeComma(sLink, iFinishPosition)
+        sDbTable = BeforeComma(sUdbButtonValue, iCommaPos)
 
-        sWhere = Trim(Mid(sLink, iFinishPosition + 1))
+        sWhere = Trim(Mid(sUdbButtonValue, iCommaPos + 1))
 
         If LikesAny(sWhere, False, "ID=*", "ID =*") Then
             sIDValue = AfterSubstr(sWhere, "=", False, 1, True)
         Else
 
             If Contains(sWhere, "<ID>") Then
-                sWhere = Replace(sWhere, "<ID>", sIDParentTable)
+                sWhere = Replace(sWhere, "<ID>", sLastID)
             End If
 
             If EndsWithAny(sWhere, ", False", ", True", ", 0", ", 1") Then
-                sIDName = Trim(AfterCommaRev(sWhere))
-                ShowSubTables = CBoolPS(sIDName)
+                sShowSubTables = Trim(AfterCommaRev(sWhere))
+                bShowSubTables = CBoolPS(sShowSubTables)
                 sWhere = BeforeCommaRev(sWhere)
             Else
 
-                ShowSubTables = True
+                bShowSubTables = True
             End If
             sIDValue = sWhere
         End If
 
         Page.Session("LastTable") = DbTable
         Page.Session("ReturnTable") = DbTable
-        Page.Session("DbTable") = sNewID
+        Page.Session("DbTable") = sDbTable
 
-        Page.Session(sNewID & "|KeyField") = "ID"
-        Page.Session(sNewID & "|KeyFieldValue") = sIDValue
-        Page.Session(sNewID & "|ShowSubTables") = ShowSubTables
+        Page.Session(sDbTable & "|KeyField") = "ID"
+        Page.Session(sDbTable & "|KeyFieldValue") = sIDValue
+        Page.Session(sDbTable & "|ShowSubTables") = bShowSubTables
 
-        sLink2 = "Details.aspx?DbTable=" & sNewID
+        sLink2 = "Details.aspx?DbTable=" & sDbTable
 
         Page.Response.Redirect(sLink2, True)
 

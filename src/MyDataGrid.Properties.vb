@@ -49,7 +49,7 @@ Partial Public Class MyDataGrid
     ''' </summary>
     Private Sub grdMain_SelectedIndexChanged(sender As Object, e As System.EventArgs) Handles grdMain.SelectedIndexChanged
         Dim dt As DataTable
-        Dim sTmp, sBlank, sLine As String
+        Dim sTmp, sPair, sLine As String
 
         Dim sKeyFieldValue As String = Me.KeyFieldValue
 
@@ -78,14 +78,14 @@ Partial Public Class MyDataGrid
         For iCol = 0 To grdMain.Columns.Count - 1
             sField = ""
             sValue = ""
-            sBlank = ""
+            sPair = ""
             sField = grdMain.Columns(iCol).SortExpression
             If sField > "" Then
                 ' Replacing &nbsp; in GetFieldValue().
                 sValue = CStr(MDatasets.GetFieldValue(dt, sField, -1, "", "", True, Nothing, False, False, "", False, "", False, -1))
 
-                sBlank = sField & "=" & sValue
-                sTmp = CStr(IIf(sTmp > "", sTmp & "|", "") & sBlank)
+                sPair = sField & "=" & sValue
+                sTmp = CStr(IIf(sTmp > "", sTmp & "|", "") & sPair)
             End If
         Next iCol
 
@@ -483,9 +483,9 @@ Partial Public Class MyDataGrid
 
             ' Column visibility is kept per user or role and table, under
             ' "<UserIdOrRole>.<DbTable>.GridColVisible".
-            Dim sQuote As String = UserIdOrRole & "." & Me.DbTable & ".GridColVisible"
+            Dim sSettingKey As String = UserIdOrRole & "." & Me.DbTable & ".GridColVisible"
             Dim sGridColVisible As String
-            sGridColVisible = MDictionary.GetDicItem(Me.Settings, sQuote, "")
+            sGridColVisible = MDictionary.GetDicItem(Me.Settings, sSettingKey, "")
             Return sGridColVisible
         End Get
     End Property
@@ -494,9 +494,9 @@ Partial Public Class MyDataGrid
         Get
             If Not (Me.IsRuntime) Then Return ""
 
-            Dim sQuote As String = UserIdOrRole & "." & Me.DbTable & ".GridColMerge"
+            Dim sSettingKey As String = UserIdOrRole & "." & Me.DbTable & ".GridColMerge"
             Dim sGridColMerge As String
-            sGridColMerge = MDictionary.GetDicItem(Me.Settings, sQuote, "")
+            sGridColMerge = MDictionary.GetDicItem(Me.Settings, sSettingKey, "")
             sGridColMerge = MStrings.EnumByFullString(Trim(sGridColMerge), " ", True, "")
             Return sGridColMerge
         End Get

@@ -32,7 +32,7 @@ Partial Public Class MyDataGrid
 
 		Dim dt As DataTable = Nothing
 		Dim lnkSort As LinkButton
-		Dim sSort, sTotal As String
+		Dim sSort, sPair As String
 		Dim objTotal As Object
 		Dim sValue, sDescription As String
 		Dim sKeyField As String
@@ -43,7 +43,7 @@ Partial Public Class MyDataGrid
 		Dim sTypeName As String
 		Dim sId As String
 		Dim sKeyValue As String
-		Dim sFieldName As String
+		Dim sFieldType As String
 		Dim sTotalType As String
 		Dim sLine As String = ""
 		Dim sColorize As String
@@ -79,7 +79,7 @@ Partial Public Class MyDataGrid
 				' The field line is searched for "~name|" up to the next "|"; with
 				' "~Amount|Decimal|" this gives "Decimal". The leading "~" lets the first entry
 				' match and stops "Sum" from matching inside "TotalSum|".
-				sFieldName = AfterAndBeforeSubstr(
+				sFieldType = AfterAndBeforeSubstr(
 					"~" & m_sFieldsLine, "~" & sSort & "|", "|", True, False, False, False, 1, "")
 
 				' A header wraps only if its text before any "<" contains a space: "Total sum<br>"
@@ -134,11 +134,11 @@ Partial Public Class MyDataGrid
 
 								' Numeric totals are reformatted only for fractional types;
 								' integer totals keep the text read from the totals line.
-								If NumericFieldType(sFieldName, False, False) Then
-									If IsFractionalTypeName(sFieldName) Then
+								If NumericFieldType(sFieldType, False, False) Then
+									If IsFractionalTypeName(sFieldType) Then
 										objTotal = Format(CDbl(objTotal), sFormatPre)
 									End If
-								ElseIf DateTimeFieldType(sFieldName) Then
+								ElseIf DateTimeFieldType(sFieldType) Then
 									objTotal = Format(CDate(objTotal), sFormatPre)
 								End If
 							End If
@@ -215,9 +215,9 @@ Partial Public Class MyDataGrid
 
 					If sSort > "" Then
 
-						' Here the variable holds the column's .NET type name, not a field name.
-						sFieldName = dt.Columns(sSort).DataType.Name
-						If sFieldName = "Boolean" Then
+						' Here the type is the column's .NET type name.
+						sFieldType = dt.Columns(sSort).DataType.Name
+						If sFieldType = "Boolean" Then
 							' An empty cell stays empty. "True" shows as "Да"; "False", the
 							' "&nbsp;" shown for null, and any other text show as "Нет".
 							If e.Item.Cells(iCol).Text = "" Then
@@ -276,16 +276,16 @@ Partial Public Class MyDataGrid
 			For iCol = 0 To grdMain.Columns.Count - 1
 				sSort = ""
 				sValue = ""
-				sTotal = ""
+				sPair = ""
 				sSort = grdMain.Columns(iCol).SortExpression
 				If sSort > "" Then
 
 					sValue = e.Item.Cells(iCol).Text
 
-					sTotal = sSort & "=" & sValue
+					sPair = sSort & "=" & sValue
 					sLine = sLine _
 						& IIf(sLine > "", "|", "") _
-						& sTotal
+						& sPair
 
 				End If
 			Next

@@ -10,7 +10,7 @@ Partial Public Class MyDataGrid
     Implements IPostBackEventHandler
 
     ''' <summary>
-    ''' Builds one toolbar cell from Command|Text|Hint|Frame|Visible|Active|Type|Udb|UdbCommand.
+    ''' Builds one toolbar cell from Command|Text|Hint|Image|Visible|Active|Type|Udb|UdbCommand.
     ''' Errors are skipped by On Error Resume Next, so a line with fewer than five fields leaves
     ''' bButtonVisible False and yields "".
     ''' </summary>
@@ -27,14 +27,14 @@ Partial Public Class MyDataGrid
         Dim sUdbButtonImageFile As String
         Dim sLine2 As String
         Dim sClientScript As String
-        Dim sButtonFrame As String
+        Dim sButtonImage As String
         Dim sButtonCommand, sButtonText, sButtonHint, sButtonType As String
         Dim sUdb, sUdbCommand As String
-        Dim sTableName As String
+        Dim sSubTables As String
 
         sClientScript = ""
         ' Angle-bracket substitution below runs only when SubTables is not empty.
-        sTableName = SubTables
+        sSubTables = SubTables
 
         If StartsWith(sOneButtonLine, "Refresh|") Then
             sButtonText = APPLY_FILTERS_WORD
@@ -44,7 +44,7 @@ Partial Public Class MyDataGrid
         sButtonCommand = UCase(asLine(0))
         sButtonText = asLine(1)
         sButtonHint = asLine(2)
-        sButtonFrame = asLine(3)
+        sButtonImage = asLine(3)
         ' Val gives a number, and any nonzero value counts as True, so "1" shows the button and
         ' "0" hides it.
         bButtonVisible = Val(asLine(4))
@@ -94,7 +94,7 @@ Partial Public Class MyDataGrid
             sClientScript = "<a href=""javascript: //"" onclick=""DeleteAll()"">"
         ElseIf sButtonCommand = "ADDFILTER" Then
             sClientScript = "<a href=""javascript: //"" onclick=""__doPostBack('" & ID & "','AddFilter')"">"
-            sButtonFrame = "AddFilter"
+            sButtonImage = "AddFilter"
         ElseIf sButtonCommand = "DELETEFILTER" Then
             sClientScript = "<a href=""javascript: //"" onclick=""DeleteFilter(1)"">"
         ElseIf sButtonCommand = "DELETEFILTERS" Then
@@ -177,7 +177,7 @@ Partial Public Class MyDataGrid
             If bButtonVisible Then
 
                 If BookmarksInAnglesExist(sUdb, "<", ">") Then
-                    If sTableName > "" Then
+                    If sSubTables > "" Then
 
                         'если toolbar-кнопка отображается верху таблицы и включены подстановки в угловых скобках,
                         'то подстановка табличных переменных данными 
@@ -188,7 +188,7 @@ Partial Public Class MyDataGrid
                 End If
             End If
 
-            If sTableName > "" Then
+            If sSubTables > "" Then
                 'если в тег sUdb не было общего префикса или суффикса, а это новое значение sUdb,
                 'рассчитанное детейлу, то чистка результата
             Else
@@ -199,18 +199,18 @@ Partial Public Class MyDataGrid
             ' "Run" and key 15 give 'UDB_X_Run_15'.
             sUdbDynamicClientScript = "'" & ID & "','" & "UDB_" & sButtonType & "_" & sUdb & "_" & KeyFieldValue & "'"
             sClientScript = "<a href=""javascript: //"" onclick=""__doPostBack(" & sUdbDynamicClientScript & ")"">"
-            If sButtonFrame > "" Then
+            If sButtonImage > "" Then
                 ' The file check uses the AppFolder session path, but the rendered src is the
                 ' relative URL Images/..., so both must point to the same folder. StrConv
                 ' proper-cases the name, so "EXPORTTOWORD" looks for Exporttoword.gif.
-                sUdbButtonImageFile = HttpContext.Current.Session("AppFolder") & "\Images\" & StrConv(sButtonFrame, vbProperCase) & ".gif"
+                sUdbButtonImageFile = HttpContext.Current.Session("AppFolder") & "\Images\" & StrConv(sButtonImage, vbProperCase) & ".gif"
                 'если файл картинки не найден, то покажем обычный Settings
                 If Not FileExists(sUdbButtonImageFile) Then
-                    sButtonFrame = "Settings"
+                    sButtonImage = "Settings"
                 End If
             End If
-            If sButtonFrame = "" Then
-                sButtonFrame = "Settings"
+            If sButtonImage = "" Then
+                sButtonImage = "Settings"
             End If
         End If
 
@@ -232,8 +232,8 @@ Partial Public Class MyDataGrid
             End If
             sLine = sLine & ">" & sClientScript
 
-            ' The Frame field names the image, proper-cased, so "ADD" renders Images/Add.gif.
-            sLine = sLine & "<img src=""Images/" & StrConv(sButtonFrame, vbProperCase) & ".gif"" title=""" & sButtonHint & """ alt="""" border=""0"" />"
+            ' The Image field names the image, proper-cased, so "ADD" renders Images/Add.gif.
+            sLine = sLine & "<img src=""Images/" & StrConv(sButtonImage, vbProperCase) & ".gif"" title=""" & sButtonHint & """ alt="""" border=""0"" />"
 
             If sButtonText > "" Then
                 If iToolbarCaptionsVisible = 1 Then

@@ -78,7 +78,7 @@ Public Module MSql
 
     ''' <summary>The active filter lines (first part "1") of a filters string, joined by "~";
     ''' "" when none is active.</summary>
-    Public Function GetGetActiveFiltersFromFiltersLine(ByVal sFilters As String) As String
+    Public Function GetActiveFiltersFromFiltersLine(ByVal sFilters As String) As String
         Dim sRes As String = ""
         If sFilters Is Nothing Then Return ""
         For Each sLine As String In Split(sFilters, "~")
