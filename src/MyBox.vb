@@ -161,10 +161,6 @@ Public Class MyBox
 
         m_oInitValue = oValue
 
-        If sField = "SpecificationLOB" Then
-
-        End If
-
         ' GetMyBoxMainType reads m_bWrapText, so that field has to be set before this call.
         m_lMainType = GetMyBoxMainType(m_bOnlyView, m_sField, sFieldType, 0, sMultipleCheckDelim, sLookups, m_sLookupsTable)
 
@@ -254,13 +250,9 @@ Public Class MyBox
     ''' </summary>
     Public Function FillCheckedListBox() As Integer
 
-        Dim sRes As String = GetChecked(lstListBox, "<|>")
-
         If m_sLookups > "" Then
 
             FillCheckedListBox = FillComboByFullString(lstListBox, m_sLookups, , , , m_bSortLookups)
-
-        ElseIf m_sLookupsTable > "" Then
 
         End If
 
@@ -458,9 +450,9 @@ Public Class MyBox
                 Case enMainType.TextBox
                 Case enMainType.MultilinedTextBox
                 Case enMainType.DropDown
-                    Dim lRes As Integer = FillComboByFullString(cboDropDown, m_sLookups, , , , m_bSortLookups)
+                    FillComboByFullString(cboDropDown, m_sLookups, , , , m_bSortLookups)
                 Case enMainType.CheckBoxList
-                    Dim lRes As Integer = FillCheckedListBox()
+                    FillCheckedListBox()
                 Case enMainType.CheckBox
                 Case enMainType.DateOrTime
             End Select
@@ -510,10 +502,6 @@ Public Class MyBox
         Set(ByVal Value As Integer)
 
             ViewState("MainControlWidth") = Value
-
-            If m_sFieldType = "Byte[]" Then
-
-            End If
 
             If Me.MainType = enMainType.Picture Then
                 Me.fupFile.Width = Unit.Pixel(Value)
@@ -594,7 +582,6 @@ Public Class MyBox
                             Value = Left(Value, 8)
                         ElseIf LCase(Me.m_sFormat) Like "hh?mm*" And Value Like "* *" Then
                             Value = AfterSubstrRev(Value, " ", , True)
-                        Else
                         End If
                     End If
             End Select
@@ -699,7 +686,7 @@ Public Class MyBox
                             ' the Images folder served beside the page.
                             Dim sImgFold As String = Me.Context.Session("ImagesFolder")
                             If Not FolderExists(sImgFold) Then
-                                Dim sRes As String = CreateFolder(sImgFold)
+                                CreateFolder(sImgFold)
                             End If
                             Dim sImgFile As String = "temp_" & GetRandomString(3, 4) & ".jpg"
                             Dim sImgPath As String = BuildPath(sImgFold, sImgFile)
@@ -819,10 +806,6 @@ Public Class MyBox
         End Get
 
         Set(ByVal Value As String)
-
-            If m_sField = "LastName" Then
-
-            End If
 
             ViewState("ControlWidth") = Value
 
@@ -954,9 +937,6 @@ Public Class MyBox
             End If
 
             If m_bChooseButton Then
-                If m_sField = "SpecificationLOB" Then
-
-                End If
                 ' This button goes into Controls but is never rendered; the visible "..." button
                 ' is the raw input written in Render.
                 cmdChoose = New Button()
@@ -1003,10 +983,6 @@ Public Class MyBox
         ' written only inside this positioned div.
         bPositioned = lLeft <> 0 Or lTop <> 0
 
-        If Me.m_sField = "AgeNowCalc" Then
-
-        End If
-
         If bPositioned Then
             sHtml &= "<DIV style=""white-space:nowrap;"
 
@@ -1048,10 +1024,6 @@ Public Class MyBox
         ' writer. They come out on the next tag begun with RenderBeginTag, which is the first
         ' child editor rendered below, not the wrapper div written here as raw text.
         AddAttributesToRender(writer)
-
-        If Me.m_sField = "Complaints" Then
-
-        End If
 
         Select Case Me.MainType
             Case enMainType.Picture
@@ -1140,8 +1112,6 @@ Public Class MyBox
                             Me.txtTextBox.Width = Unit.Pixel(lWidth - 26)
                         End If
                         Me.txtTextBox.RenderControl(writer)
-                        If StartsWith(m_sLookupsTable, "FORMULA:") Then
-                        End If
                         ' Me.ID is written unquoted, so the script receives whatever the browser
                         ' resolves that name to and sends its id as Target.
                         sHtml = "<input type=""button"" id=""btnChoose" & m_sField & """ value=""...""" _
@@ -1161,7 +1131,6 @@ Public Class MyBox
                         ' not depend on the instance.
                         Page.ClientScript.RegisterStartupScript(Me.GetType(), "CHOOSEBUTTONCLICK", sJavaScript, True)
                     Else
-                        m_sField = m_sField
                         If lWidth = 0 Then
                             Dim lMainWidth As Integer = Me.MainControl.Width.value
                             Me.txtTextBox.Width = Unit.Pixel(fNoLess(lMainWidth - lOldLeft, 10))

@@ -89,9 +89,6 @@ Partial Public Class MyDataGrid
             sScript += "    }" & vbCr
 
             Dim bSelectRowByDblClick As Boolean = CBoolPS(HttpContext.Current.Session("SelectRowByDblClick"))
-            If HttpContext.Current.Session("SelectRowByDblClick") Is Nothing Then
-                bSelectRowByDblClick = bSelectRowByDblClick
-            End If
 
             If bSelectRowByDblClick = True Then
                 sScript += "} else {" & vbCr
@@ -112,12 +109,8 @@ Partial Public Class MyDataGrid
 
 
             If SubTables > "" Or m_sPicFieldsExisting > "" Then
-                Dim sSubTablesFunctions As String
-
                 'Дополнительные функции для документов с вкладками
-                sSubTablesFunctions = GetSubTablesFunctions(SubTables, ID)
-
-                sScript += sSubTablesFunctions
+                sScript += GetSubTablesFunctions(SubTables, ID)
             End If
 
             '\Общие функции открытия/закрытия таблиц с признаком 
@@ -372,7 +365,7 @@ Partial Public Class MyDataGrid
         sTableInfoKey = sUID & "." & DbTable
         sToolbarKeySystem = sTableInfoKey & ".ToolbarFullString"
         m_sToolbarFullString = GetDicItem(Settings, sToolbarKeySystem, "")
-        If CStr(m_sToolbarFullString) > "" Then
+        If m_sToolbarFullString > "" Then
             'Видимость подписей к кнопкам
             iToolbarCaptionsVisible = CInt(GetDicItem(Settings, sUID & "." & DbTable & ".ToolbarCaptionsVisible", "0"))
         Else
@@ -430,9 +423,6 @@ Partial Public Class MyDataGrid
                 sButtonHtmlRow = ""
                 'Выделение строки, определяющей кнопку
                 sToolbarKey = sToolbarFull(iButtonRowNum)
-                If sToolbarKey Like "UDB*" Then
-                    sKey = sKey
-                End If
                 ParseToolbarButtonLine(sToolbarKey, sKey, sCaption, sToolTipText, sImage, bVisible, bEnabled, sCommand, sParameter, sHotKey)
                 'Если вдруг настройка отключила функции фильтра, то надо не менять видимость кнопки, а удалять фильтры
                 If sKey = "FiltersVisible" Then

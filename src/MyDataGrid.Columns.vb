@@ -38,11 +38,9 @@ Partial Public Class MyDataGrid
             sFieldsFullString = Page.Session(DbTable & ".FieldsFullString")
         End If
 
-        ContainsWholeWord(sFieldsFullString, "DiseasePic1", False, "[!A-zА-я0-9_]", 0, "", "")
-
         ' A Nothing value compares as empty here, so a missing list returns "".
         If sFieldsFullString > "" Then
-            arrRows = Split(sFieldsFullString, sRowDelim) 'raws
+            arrRows = Split(sFieldsFullString, sRowDelim) 'rows
             For i = 0 To UBound(arrRows)
                 sRowString = "" 'property of one field
                 sDbFieldName = ""
@@ -152,7 +150,6 @@ Partial Public Class MyDataGrid
         Dim sConfidential As String
         Dim oColumn As Object
         Dim sTableName As String
-        Dim sColumnType As String
         Dim bcol As ButtonColumn
         Dim tb As DataTable
         Dim iCol, iLastField As Integer
@@ -222,12 +219,8 @@ Partial Public Class MyDataGrid
                 If IsPicField(cfield, "", True) Then
                     m_sPicFieldsExisting = IIf(m_sPicFieldsExisting > "", m_sPicFieldsExisting & "~", "") _
                          & cfield & "|" & cfieldcaption
-                ElseIf IsFileField(cfield, "", True) Then
                 End If
             Else
-                If cfield Like "*Date" Then
-                End If
-
                 cfieldcaption = tb.Columns(iCol).Caption 'in XML it gives caption
                 If NumericOrDateFieldType(cfieldtype) Then
                     sNetFormat = DbTable & "." & cfield & ".Format"
@@ -264,7 +257,6 @@ Partial Public Class MyDataGrid
                     oColumn.DataField = cfield
                 End If
 
-                sColumnType = TypeName(oColumn)
                 oColumn.HeaderText = IIf(cfieldcaption > "", cfieldcaption, cfield)
                 oColumn.SortExpression = cfield
                 'This include sort sign
@@ -273,17 +265,13 @@ Partial Public Class MyDataGrid
                 End If
 
                 If Not grdMain.AllowSorting Then
-                    If sColumnType = "BoundColumn" Then
-                        'oColumn.SortExpression завелись баги - поэтому не используется
-                    End If
                     ' Headers of a grid without sorting are shaded gray.
                     CType(oColumn, DataGridColumn).HeaderStyle.BackColor = Drawing.Color.LightGray
                 End If
                 oColumn.FooterStyle.CssClass = "CGridFooter"
 
                 ' Confidential columns get no type-based alignment or data format.
-                If sConfidential = "1" Then
-                Else
+                If sConfidential <> "1" Then
                     Select Case cfieldtype
                         Case "String"
                         Case "DateTime"

@@ -134,7 +134,6 @@ Partial Public Class MyDataGrid : Inherits WebControl : Implements IPostBackEven
     Public Sub ReadSettings(dsSource As DataSet)
         On Error Resume Next
         Dim sFilters As String
-        Dim v As String
         Dim sUserIdOrRole As String
         Dim sTableName As String
         Dim sAllowSortKey As String
@@ -170,8 +169,7 @@ Partial Public Class MyDataGrid : Inherits WebControl : Implements IPostBackEven
 
         sKeyForSort = GetKeyForSort(sUserIdOrRole, sTableName, ChooseMode, "")
 
-        v = CStr(Page.Session(sKeyForSort))
-        SortedField = v
+        SortedField = CStr(Page.Session(sKeyForSort))
 
         Colorize = GetDicItem(Settings, sTableName & ".Colorize", "")
 
@@ -490,9 +488,7 @@ Partial Public Class MyDataGrid : Inherits WebControl : Implements IPostBackEven
                    CInt(ReadExtendedProperty(SourceTable, "RecordCount", False))
                 grdMain.VirtualItemCount = Me.RecordCount
             Else
-                Dim j As Integer
-                j = SourceTable.Rows.Count
-                Me.RecordCount = j
+                Me.RecordCount = SourceTable.Rows.Count
             End If
 
             ClearFooters()
@@ -521,13 +517,11 @@ Partial Public Class MyDataGrid : Inherits WebControl : Implements IPostBackEven
     Private Sub grdMain_ItemCreated(sender As Object, e As DataGridItemEventArgs) Handles grdMain.ItemCreated
         If e.Item.ItemType = ListItemType.Pager Then
             Dim objPageLink As Object
-            Dim sObjPageLink As String
             Dim iPageLinkIndex As Integer
 
             For i As Integer = 0 To e.Item.Cells(0).Controls.Count - 1
                 objPageLink = e.Item.Cells(0).Controls(i)
                 If objPageLink IsNot Nothing Then
-                    sObjPageLink = TypeName(objPageLink)
                     ' Only the numbered pager links are link buttons: DataGridLinkButton under .NET,
                     ' a plain LinkButton under Mono.
                     If TypeOf objPageLink Is LinkButton Then

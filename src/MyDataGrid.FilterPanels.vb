@@ -36,7 +36,6 @@ Partial Public Class MyDataGrid
         ReDim a_sFilters(-1)
         Dim sButton As String = ""
         Dim sDisabled As String = ""
-        Dim sFullToolbarString As String
         Dim sFilterLine As String
 
         If ChooseMode Then
@@ -48,11 +47,10 @@ Partial Public Class MyDataGrid
         If m_iFiltersCount = 0 Then m_iFiltersCount = FiltersCount
         If m_sFilters > "" Then
             a_sFilters = Split(m_sFilters, "~")
-            sFullToolbarString = m_sToolbarFullString
             ' When the previous render had filters hidden, no rows are drawn, even though filters
             ' are stored. Otherwise there is one row per stored "~"-separated line, so three
             ' stored lines give three rows.
-            If MStrings.Contains(sFullToolbarString, "FILTERSVISIBLE|0|", False, 0) Then
+            If MStrings.Contains(m_sToolbarFullString, "FILTERSVISIBLE|0|", False, 0) Then
                 'Filters were not visible at render of previous request
                 'Extra filters should not be shown up in this case
                 m_iFiltersCount = 0
@@ -89,7 +87,6 @@ Partial Public Class MyDataGrid
 
             Dim sCtrlID As String = "btn" & MStrings.AfterCapital(Me.ID, True) & "Find"
             Dim sFilterAtText As String
-            Dim iFields As Integer
             Dim colCur As Object
             Dim sColTypeName As String
             Dim bGoodColumn As Boolean
@@ -202,12 +199,10 @@ SkipIfNull:
                     sFieldsDDL = "<select id=""" & sFilterID_FieldDDL & """ name=""" & sFilterID_FieldDDL & """"
                     sFieldsDDL += " class=""CField""" & sDisabled & " title=""Поле таблицы"">" & vbCr
 
-                    iFields = grdMain.Columns.Count
                     ' Inside the loop below, sField holds each column's data field, so the
                     ' filter's own column is kept here.
                     sSelectedField = sField
                     For iCol = 0 To grdMain.Columns.Count - 1
-                        colCur = Nothing
                         sField = ""
                         bGoodColumn = False
 
@@ -311,7 +306,7 @@ SkipIfNull:
 
         Dim iList As Integer
         Dim a_sFilters() As String
-        Dim bLeftPanelCalendar, bGoodDT As Boolean
+        Dim bLeftPanelCalendar As Boolean
         Dim dt As DataTable
         Dim iFilter, iItems, iHeight As Integer
         Dim sOut As String = ""
@@ -353,8 +348,7 @@ SkipIfNull:
                     sFieldCapt = GetFieldCaption(Me, sFilterLine)
                 End If
                 If DateTimeFieldType(sDataTypeName) = True Then
-                    If monLeftPanelCalendar Is Nothing Then
-                    Else
+                    If monLeftPanelCalendar IsNot Nothing Then
                         writer.Write("<div style=""padding-bottom: 3px;""><b>" & sFieldCapt & ":</b></div>" & vbCr & vbCr)
 
                         ' The calendar takes full width only when it shares the panel with other
@@ -377,8 +371,7 @@ SkipIfNull:
                         bLeftPanelCalendar_out = True
                     End If
                 Else
-                    If lstLeftPanelFilters Is Nothing Then
-                    Else
+                    If lstLeftPanelFilters IsNot Nothing Then
                         ' iList counts the lists drawn so far, apart from iFilter. The
                         ' n-th non-date field uses list n-1.
                         If iList > 0 Then
@@ -470,8 +463,6 @@ SkipIfNull:
     End Function
 
     Private Function GetSourceDataTable() As DataTable
-        Dim iTables As Integer
-        Dim sDS_Table As String
         Dim ds As DataSet
         Dim dv As DataView
 
@@ -479,12 +470,10 @@ SkipIfNull:
         If grdMain.DataSource Is Nothing Then
         ElseIf TypeOf grdMain.DataSource Is DataSet Then
             ds = grdMain.DataSource
-            iTables = ds.Tables.Count
-            If iTables > 0 Then
+            If ds.Tables.Count > 0 Then
                 ' DataMember wins over DbTable. A name not present in the set returns Nothing.
                 If grdMain.DataMember > "" Then
-                    sDS_Table = grdMain.DataMember
-                    GetSourceDataTable = ds.Tables(sDS_Table)
+                    GetSourceDataTable = ds.Tables(grdMain.DataMember)
                 Else
                     GetSourceDataTable = ds.Tables(DbTable)
                 End If
@@ -602,7 +591,7 @@ SkipIfNull:
                     sExpression = "CONVERT(" & sSortedField & ", 'System.Double')"
                     dv.Table.Columns.Add(sSortedField & "Calc", GetType(Double), sExpression)
                 End If
-                sSortedField = Replace(sSortedField, sSortedField, sSortedField & "Calc")
+                sSortedField = sSortedField & "Calc"
         End Select
 
         dv.Sort = sSortedField & sSortOrder

@@ -52,7 +52,6 @@ Partial Public Class MyDataGrid
             Dim sType As String = ""
             Dim bIsDate As Boolean = False
             Dim sLookups As String = ""
-            Dim iItems As Integer = 0
             Dim bNeedsCreateControl As Boolean = False
 
 
@@ -89,7 +88,7 @@ Partial Public Class MyDataGrid
                     Continue For
                 Else
                     'We will create controls only for some fields, excluding Date fields
-                    iItems = FillComboByFullString(Me.lstLeftPanelFilters(j), sLookups, "~", , , , False)
+                    FillComboByFullString(Me.lstLeftPanelFilters(j), sLookups, "~", , , , False)
 
                     Me.lstLeftPanelFilters(j).DataTextField = sField
                     Me.lstLeftPanelFilters(j).DataValueField = sCaption
@@ -143,8 +142,7 @@ Partial Public Class MyDataGrid
                 ' The calendar always holds a day, today until one is clicked: it filters when it was
                 ' clicked (its handler passes no sender) or when the filters hold its date already.
                 If sender Is Nothing OrElse InStr("~" & Filters, "~1|AND||" & sField & "|=|") > 0 Then
-                    sValue = monLeftPanelCalendar.SelectedDate
-                    sValue = Format(CDate(sValue), "dd.MM.yyyy")
+                    sValue = Format(monLeftPanelCalendar.SelectedDate, "dd.MM.yyyy")
                     sNewFilter = "1|AND||" & sField & "|=|" & sValue & "|"
                     sFilters = IIf(sFilters > "", sFilters & "~", "") & sNewFilter
                 End If
@@ -264,7 +262,6 @@ Partial Public Class MyDataGrid
         Dim sLastID As String = ""
         Dim sUdbButtonValue As String = ""
 
-        Dim sLink2 As String
 
         Dim sWhere As String
         Dim sDbTable As String
@@ -306,9 +303,7 @@ Partial Public Class MyDataGrid
         Page.Session(sDbTable & "|KeyFieldValue") = sIDValue
         Page.Session(sDbTable & "|ShowSubTables") = bShowSubTables
 
-        sLink2 = "Details.aspx?DbTable=" & sDbTable
-
-        Page.Response.Redirect(sLink2, True)
+        Page.Response.Redirect("Details.aspx?DbTable=" & sDbTable, True)
 
     End Function
 #End Region

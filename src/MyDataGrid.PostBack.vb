@@ -31,7 +31,6 @@ Partial Public Class MyDataGrid
 		Dim iIndex As Integer
 
 		Dim sText As String
-		Dim sTriggersRecordset As String
 		Dim sDbTable As String
 		Dim sDelim As String
 		Dim sTriggerKeyField As String
@@ -39,7 +38,6 @@ Partial Public Class MyDataGrid
 		Dim sSubTableData As String
 		Dim sKeyField As String
 		Dim sKeyFieldValue As String
-		Dim sColumnName As String
 		Dim sReport As String
 
 		Dim sResultInfo As String = ""
@@ -104,8 +102,7 @@ Partial Public Class MyDataGrid
 			If grdMain.AllowSorting Then
 				sSortField = AfterSubstr(eventArgument, "_")
 				If SortedField = sSortField Then
-					sColumnName = sSortField & " DESC"
-					SortedField = sColumnName
+					SortedField = sSortField & " DESC"
 				Else
 					SortedField = sSortField
 				End If
@@ -235,7 +232,6 @@ Partial Public Class MyDataGrid
 				asFilters = Split(m_sFilters, sDelim)
 
 				For iIndex = 0 To UBound(asFilters)
-					sFilter = asFilters(iIndex)
 					If iIndex = iFilterLen - 1 Then asFilters(iIndex) = ""
 				Next
 				m_sFilters = Join(asFilters, sDelim)
@@ -304,7 +300,7 @@ Partial Public Class MyDataGrid
 			OnReQuery(New ReQueryEventArgs("MoveFirst"))
 		ElseIf eventArgument = "PreviousPage" Then
 			If grdMain.CurrentPageIndex > 0 Then
-				grdMain.CurrentPageIndex = CInt(grdMain.CurrentPageIndex) - CInt(1)
+				grdMain.CurrentPageIndex = grdMain.CurrentPageIndex - 1
 
 				Page.Session(DbTable & "|PageIndex") = grdMain.CurrentPageIndex
 				grdMain.SelectedIndex = grdMain.PageSize - 1
@@ -315,7 +311,7 @@ Partial Public Class MyDataGrid
 			End If
 		ElseIf eventArgument = "NextPage" Then
 			If grdMain.CurrentPageIndex < grdMain.PageCount - 1 Then
-				grdMain.CurrentPageIndex = CInt(grdMain.CurrentPageIndex) + CInt(1)
+				grdMain.CurrentPageIndex = grdMain.CurrentPageIndex + 1
 
 				Page.Session(DbTable & "|PageIndex") = grdMain.CurrentPageIndex
 				OnReQuery(New ReQueryEventArgs("NextPage"))
@@ -346,8 +342,7 @@ Partial Public Class MyDataGrid
 			ElseIf sUdbButtonOption = "ExecuteSQL" Then
 				'Перед вызовом  RequeryTable проверяем и изменяем eventArgument
 				If BookmarksInAnglesExist(eventArgument) Then
-					sTriggersRecordset = ReplaceSomethingInAngles(eventArgument, DataSourceTable)
-					eventArgument = sTriggersRecordset
+					eventArgument = ReplaceSomethingInAngles(eventArgument, DataSourceTable)
 				End If
 
 				OnReQuery(New ReQueryEventArgs(eventArgument))
@@ -357,8 +352,7 @@ Partial Public Class MyDataGrid
 					sText = AfterSubstr(sUdbButtonValue, "GoToTableAndRecord")
 				End If
 				If Contains(sText, "].[") Then
-					sTriggersRecordset = ReplaceBracketsForAngles(sText)
-					sText = sTriggersRecordset
+					sText = ReplaceBracketsForAngles(sText)
 				End If
 				If BookmarksInAnglesExist(sText) Then
 					sText = ReplaceSomethingInAngles(sText, DataSourceTable)

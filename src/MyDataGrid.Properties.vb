@@ -49,7 +49,7 @@ Partial Public Class MyDataGrid
     ''' </summary>
     Private Sub grdMain_SelectedIndexChanged(sender As Object, e As System.EventArgs) Handles grdMain.SelectedIndexChanged
         Dim dt As DataTable
-        Dim sTmp, sPair, sLine As String
+        Dim sTmp, sPair As String
 
         Dim sKeyFieldValue As String = Me.KeyFieldValue
 
@@ -68,17 +68,12 @@ Partial Public Class MyDataGrid
         End If
 
         dt = Me.GetSourceDataTable()
-        If Me.DataSourceTable Is Nothing Then
-        End If
 
         sTmp = ""
         Dim iCol As Integer
         Dim sField, sValue As String
         ' Only columns with a SortExpression take part. The result looks like "Code=5|Name=Box".
         For iCol = 0 To grdMain.Columns.Count - 1
-            sField = ""
-            sValue = ""
-            sPair = ""
             sField = grdMain.Columns(iCol).SortExpression
             If sField > "" Then
                 ' Replacing &nbsp; in GetFieldValue().
@@ -417,18 +412,16 @@ Partial Public Class MyDataGrid
             If iRecordCount = 1 Then
                 sKey = CStr(MDatasets.GetFieldValue(Me.DataSourceTable, "ID", -1, "", "", False, Nothing, False, False, "", False, "", False, 0))
                 If sKey = "" Then
-                    sReturn = TOTAL_REC_WORD & " 0"
-                    Return sReturn
+                    Return TOTAL_REC_WORD & " 0"
                 End If
             End If
 
-            sReturn = TOTAL_REC_WORD & " " & iRecordCount
             If grdMain.AllowPaging Then
                 If grdMain.CurrentPageIndex = grdMain.PageCount - 1 Then
                     ' On the last page only the remainder is shown, e.g. 45 records with PageSize
                     ' 20 gives 5. An exact multiple such as 40 gives 0, and then no "показано"
                     ' suffix is added.
-                    iRecordsShown = CInt(iRecordCount Mod grdMain.PageSize)
+                    iRecordsShown = iRecordCount Mod grdMain.PageSize
                 Else
                     If grdMain.CurrentPageIndex > -1 AndAlso grdMain.PageSize < iRecordCount Then
                         iRecordsShown = grdMain.PageSize
@@ -484,9 +477,7 @@ Partial Public Class MyDataGrid
             ' Column visibility is kept per user or role and table, under
             ' "<UserIdOrRole>.<DbTable>.GridColVisible".
             Dim sSettingKey As String = UserIdOrRole & "." & Me.DbTable & ".GridColVisible"
-            Dim sGridColVisible As String
-            sGridColVisible = MDictionary.GetDicItem(Me.Settings, sSettingKey, "")
-            Return sGridColVisible
+            Return MDictionary.GetDicItem(Me.Settings, sSettingKey, "")
         End Get
     End Property
 
@@ -508,9 +499,7 @@ Partial Public Class MyDataGrid
         Get
             If Not (Me.IsRuntime) Then Return ""
 
-            Dim sTmp As String = GridColVisible
-            sTmp = MStrings.EnumByFullString(sTmp, ", ", True, "")
-            Return sTmp
+            Return MStrings.EnumByFullString(GridColVisible, ", ", True, "")
         End Get
     End Property
 

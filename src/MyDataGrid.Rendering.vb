@@ -164,10 +164,6 @@ Partial Public Class MyDataGrid
 
 				iRow = e.Item.ItemIndex
 
-				' Только для выбранной строки
-				If e.Item.ItemType = ListItemType.SelectedItem Then
-				End If
-
 				If RecordSelectors Then
 					' Add an OnClick event
 					With e.Item.Cells(0)
@@ -180,9 +176,6 @@ Partial Public Class MyDataGrid
 					' cast fail.
 					lnkSort = CType(e.Item.Cells(0).Controls(0), LinkButton)
 					If Not lnkSort Is Nothing Then
-
-						If sKeyField = "ID" Then
-						End If
 
 						' With key field ID and key 42 this gives "ID=42", used as both the button
 						' ID and the selection argument.
@@ -201,8 +194,6 @@ Partial Public Class MyDataGrid
 							lnkSort.Attributes.Add("onclick", "return SelectTr('" & sId & "', " & (iRow + 1) & ")")
 						End If
 					End If
-
-					sTypeName = TypeName(e.Item.Cells(0))
 				End If
 
 				' Вытягиваем значения из строки DataTable в ячейки секции
@@ -210,7 +201,6 @@ Partial Public Class MyDataGrid
 
 				For iCol = 0 To grdMain.Columns.Count - 1
 
-					sSort = ""
 					sSort = grdMain.Columns(iCol).SortExpression
 
 					If sSort > "" Then
@@ -274,9 +264,6 @@ Partial Public Class MyDataGrid
 		If e.Item.ItemType = ListItemType.SelectedItem Then
 			sLine = ""
 			For iCol = 0 To grdMain.Columns.Count - 1
-				sSort = ""
-				sValue = ""
-				sPair = ""
 				sSort = grdMain.Columns(iCol).SortExpression
 				If sSort > "" Then
 
@@ -313,7 +300,7 @@ Partial Public Class MyDataGrid
 					' Totals holds "~field|operation" entries; the operation name becomes the
 					' footer cell tooltip.
 					sTotalType = AfterAndBeforeSubstr("~" & Totals, "~" & sSort & "|", "~", True, False, False, True, 1, "")
-					sTotalType = (TranslateGroupOperation(sTotalType))
+					sTotalType = TranslateGroupOperation(sTotalType)
 					e.Item.Cells(iCol).Attributes.Add("Title", sTotalType)
 				End If
 			Next
@@ -400,7 +387,6 @@ Partial Public Class MyDataGrid
 		Dim nCurrentSubTableTab As Integer
 
 		Dim sLeftPanelFilters As String
-		Dim boolFiltersExist As Boolean
 
 		Dim bMustChooseView, bNoRecords As Boolean
 
@@ -412,7 +398,6 @@ Partial Public Class MyDataGrid
 		' -------------------- Filters
 
 		sLeftPanelFilters = LeftPanelFilters
-		boolFiltersExist = CBoolPS(Mid(sLeftPanelFilters, 1))
 
 		sResponse = "<table id=""tblContainer"" border=""0"" cellspacing=""0"" cellpadding=""0"" style=""caret-color: transperent;"""
 
@@ -538,7 +523,7 @@ Partial Public Class MyDataGrid
 
 		' Grids with up to 10 columns stretch to full width; wider grids keep their natural width.
 		If grdMain.Columns.Count <= 10 Then
-			grdMain.Width = Unit.Percentage("100")
+			grdMain.Width = Unit.Percentage(100)
 		End If
 
 		grdMain.RenderControl(writer)
@@ -548,8 +533,7 @@ Partial Public Class MyDataGrid
 						& vbCr)
 		End If
 
-		If ChooseMode Then
-		Else
+		If Not ChooseMode Then
 			' ------------------- Проверяем
 			' наобходимость вывода связанных таблиц ------------------------------
 

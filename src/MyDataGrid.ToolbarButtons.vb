@@ -36,10 +36,6 @@ Partial Public Class MyDataGrid
         ' Angle-bracket substitution below runs only when SubTables is not empty.
         sSubTables = SubTables
 
-        If StartsWith(sOneButtonLine, "Refresh|") Then
-            sButtonText = APPLY_FILTERS_WORD
-        End If
-
         asLine = Split(sOneButtonLine, "|")
         sButtonCommand = UCase(asLine(0))
         sButtonText = asLine(1)
@@ -56,7 +52,6 @@ Partial Public Class MyDataGrid
         If Not bButtonVisible Then Return ""
 
         If sButtonCommand Like "UDB*" Then
-            Contains(sUdb, "GoToTableAndRecord")
             ' User-defined button data goes into an onclick="..." attribute, and a double quote
             ' there would close the attribute, so quotes are stripped first.
             If Contains(sUdb, """") Then
@@ -188,13 +183,6 @@ Partial Public Class MyDataGrid
                 End If
             End If
 
-            If sSubTables > "" Then
-                'если в тег sUdb не было общего префикса или суффикса, а это новое значение sUdb,
-                'рассчитанное детейлу, то чистка результата
-            Else
-                ' чистка результата
-                sUdb = sUdb
-            End If
             ' The postback argument is built as UDB_<type>_<udb>_<key>. For example, type "X", udb
             ' "Run" and key 15 give 'UDB_X_Run_15'.
             sUdbDynamicClientScript = "'" & ID & "','" & "UDB_" & sButtonType & "_" & sUdb & "_" & KeyFieldValue & "'"

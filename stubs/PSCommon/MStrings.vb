@@ -280,40 +280,6 @@ Public Module MStrings
         Return iPos > 0
     End Function
 
-    ''' <summary>
-    ''' True when sWord occurs as a whole word: the characters next to it (if any) match the Like
-    ''' pattern sNonWordChar, e.g. "[!A-zА-я0-9_]". iPos, sBefore and sAfter receive the position
-    ''' of the word and the text before and after it.
-    ''' </summary>
-    Public Function ContainsWholeWord(ByVal sSource As String, ByVal sWord As String, ByVal bCaseSensitive As Boolean,
-                                      ByVal sNonWordChar As String, ByRef iPos As Integer,
-                                      ByRef sBefore As String, ByRef sAfter As String) As Boolean
-        Dim iCompare As CompareMethod = If(bCaseSensitive, CompareMethod.Binary, CompareMethod.Text)
-        Dim iFound, iNext As Integer
-        Dim bLeftOk, bRightOk As Boolean
-
-        sSource = sSource & ""
-        iPos = 0
-        sBefore = ""
-        sAfter = ""
-        If sWord & "" = "" Then Return False
-
-        iFound = InStr(1, sSource, sWord, iCompare)
-        Do While iFound > 0
-            iNext = iFound + Len(sWord)
-            bLeftOk = iFound = 1 OrElse Mid(sSource, iFound - 1, 1) Like sNonWordChar
-            bRightOk = iNext > Len(sSource) OrElse Mid(sSource, iNext, 1) Like sNonWordChar
-            If bLeftOk AndAlso bRightOk Then
-                iPos = iFound
-                sBefore = Left(sSource, iFound - 1)
-                sAfter = Mid(sSource, iNext)
-                Return True
-            End If
-            iFound = InStr(iFound + 1, sSource, sWord, iCompare)
-        Loop
-        Return False
-    End Function
-
     ''' <summary>True when the text ends with any of asEnds (exact comparison).</summary>
     Public Function EndsWithAny(ByVal sSource As String, ByVal ParamArray asEnds() As String) As Boolean
         For Each sEnd As String In asEnds
