@@ -90,6 +90,7 @@ Public Module SampleData
             "Separator1||||1|1|||",
             "Separator2||||1|1|||",
             "Refresh||Обновить|REFRESH|1|1|||",
+            "DeleteFilters||Удалить все фильтры|DELETEFILTERS|1|1|||",
             "MoveLast||Последняя запись|MOVELAST|1|1|||",
             "UDB1|Форма|Открыть форму|Form|1|1|ShowForm|CustomerCard|",
             "UDB2|SQL|Выполнить SQL|Sql|1|1|ExecuteSQL|UPDATE tblCustomers SET City = 'Омск' WHERE ID = <ID>|",

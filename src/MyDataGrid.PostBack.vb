@@ -207,6 +207,7 @@ Partial Public Class MyDataGrid
 		ElseIf m_sProcedure = "DeleteFilter" Then
 		ElseIf eventArgument = "DeleteFilters" Then
 			m_iFiltersCount = 1
+			Filters = ""
 			OnReQuery(New ReQueryEventArgs("Refresh"))
 		ElseIf eventArgument Like "DeleteFilter#*" Then
 			iFilterLen = CInt(GetFirstNumber(eventArgument))

@@ -72,6 +72,12 @@ Public Class ToolbarTests
         Assert.Equal("2", oBrowser.Keys())
         Click(oBrowser, "Гамма")
         Assert.Equal("3", oBrowser.Keys())
+        ' The customers page draws no filter rows, so its DeleteFilters() script only posts.
+        Assert.Contains("onclick=""DeleteFilters()""", oBrowser.Page)
+        oBrowser.PostBack("Grid1", "DeleteFilters")
+        Assert.Equal("1,2,3,4,5", oBrowser.Keys())
+        oBrowser.Open("Default.aspx?DbTable=tblCustomers")
+        Assert.Equal("1,2,3,4,5", oBrowser.Keys())
     End Sub
 
     <Fact>
